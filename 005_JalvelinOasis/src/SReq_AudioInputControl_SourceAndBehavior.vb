@@ -1,0 +1,18 @@
+Public Class SReq_AudioInputControl_SourceAndBehavior : Inherits StatusRequestWithChannelNumberAndInputId
+    Public Overrides ReadOnly Property Opcode() As Protocol.eOpcodes
+        Get
+            Return Protocol.eOpcodes.SRR_AudioInputControl_SourceAndBehavior
+
+        End Get
+    End Property
+
+    ''' <summary>
+    ''' A count of 3 gives opcode, count, channel ID and input ID.
+    ''' </summary>
+    Public Overrides ReadOnly Property ByteCount() As Byte
+        Get
+            Return 3
+        End Get
+    End Property
+
+End Class

@@ -1,0 +1,14 @@
+''' <summary>
+''' Has no payload: the inherited count of 1 gives two bytes.
+''' </summary>
+Public Class SReq_MeterAndTimerControl : Inherits StatusRequests
+
+
+    Public Overrides ReadOnly Property Opcode() As Protocol.eOpcodes
+        Get
+            Return Protocol.eOpcodes.SRR_MeterAndTimerControl
+
+        End Get
+    End Property
+
+End Class
