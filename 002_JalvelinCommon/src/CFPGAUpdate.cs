@@ -70,12 +70,12 @@ namespace Jalvelin.Common
         {      
             Byte[] b = e.MsgBuffer;
 
-            if (e.EId == eProtocolEventID.PROTOCOL_EVT)
+            if (e.EId == eProtocolEventID.MsgReceived)
             {
                 StatusResponse m = StatusResponse.GetResponseObjectFromOpcode(ref b);
 
                 if ((m != null) &&
-                    ((int)Protocol.eCommandTypes.FPGAUPDATE_STATUS_RESPONSE == (int)m.Opcode))
+                    ((int)Protocol.eOpcodes.SRR_FPGAUpdateStatus == (int)m.Opcode))
                 {
                     SResp_FPGAUpdateStatus r = (SResp_FPGAUpdateStatus)m;
                     ushort usStatusBits = (ushort)(r.Selection | (r.AuxSelection << 8));
@@ -83,7 +83,7 @@ namespace Jalvelin.Common
                     ReceivedStatus(usStatusBits, r.ReadData);
                 }
 		    }
-            else if (e.EId == eProtocolEventID.FTDIREAD_ERR)
+            else if (e.EId == eProtocolEventID.FtdiReadError)
             {
                 if (MyFPGAUpdateEvent != null)
                 {
@@ -92,7 +92,7 @@ namespace Jalvelin.Common
 
                 }
             }
-            else if (e.EId == eProtocolEventID.PROTOCOLERROR)
+            else if (e.EId == eProtocolEventID.ProtocolError)
             {
                 if (MyFPGAUpdateEvent != null)
                 {
@@ -165,9 +165,9 @@ namespace Jalvelin.Common
                 byte[] msg = new byte[1];
                 CMD_FPGAUpdate m = new CMD_FPGAUpdate();
 
-                m.DeviceSelector_1 = _spiBoardBit_1;
-                m.DeviceSelector_2 = _spiBoardBit_2;
-                m.DeviceControl = last ? Protocol.eDeviceControlBits.isLASTBYTE : Protocol.eDeviceControlBits.NONE;
+                m.DeviceSelector_1 = (Protocol.eDeviceSelect_1)_spiBoardBit_1;
+                m.DeviceSelector_2 = (Protocol.eDeviceSelect_2)_spiBoardBit_2;
+                m.DeviceControl = last ? Protocol.eDeviceControlBits.LastTransfer : 0;
                 m.Data = data;
 
                 m.GetRawMessage(ref msg);
@@ -180,9 +180,9 @@ namespace Jalvelin.Common
                 byte[] buffer = new byte[1];
                 CMD_FPGAUpdate m = new CMD_FPGAUpdate();
 
-                m.DeviceSelector_1 = _spiBoardBit_1;
-                m.DeviceSelector_2 = _spiBoardBit_2;
-                m.DeviceControl = last ? Protocol.eDeviceControlBits.isLASTBYTE : Protocol.eDeviceControlBits.NONE;
+                m.DeviceSelector_1 = (Protocol.eDeviceSelect_1)_spiBoardBit_1;
+                m.DeviceSelector_2 = (Protocol.eDeviceSelect_2)_spiBoardBit_2;
+                m.DeviceControl = last ? Protocol.eDeviceControlBits.LastTransfer : 0;
                 m.Data = data;
 
                 m.GetRawMessage(ref buffer);

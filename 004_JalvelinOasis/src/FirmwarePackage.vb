@@ -348,10 +348,10 @@ Public Class FirmwarePackage
 			' Inventory must be set before Program runs, because the chip type and the logic and
 			' audio steps read it. Only AMD29LV160_DUAL selects the AMD layout; any other flash
 			' value uses the NUMONYX offsets and segment sizes.
-			If mInventory.MainAssemblyFlash = Oasis_ProtocolMessages.Protocol.eMainAssemblyFlash.AMD29LV160_DUAL Then
-				ChipType = eChipType.AMD29LV160DB
+			If mInventory.MainAssemblyFlash = Protocol.eMainAssemblyFlash.Atmel Then
+				ChipType = eChipType.FLASH_16MB
 			Else
-				ChipType = eChipType.NUMONYX
+				ChipType = eChipType.FLASH_32MB_Numonyx
 			End If
 
 			Select Case State
@@ -367,14 +367,14 @@ Public Class FirmwarePackage
 						' An empty stream means the image is missing or unreadable, and the step
 						' is skipped.
 						If FirmwareStream.Length > 0 Then
-							If ChipType = eChipType.AMD29LV160DB Then
+							If ChipType = eChipType.FLASH_16MB Then
 								mUpdater.SegmentSize = 0
 								offset = CInt(eMainFilesStartOffsets.Main)
 							Else
 								mUpdater.SegmentSize = eNumonyxSegmentSizes.Main
 								offset = CInt(eMainFilesStartOffsetsNumonyx.Main)
 							End If
-							mUpdater.StartUpdate(eBoardSelect_1.eMainAssembly, eBoardSelect_2.eNone, ChipType, FirmwareStream, offset)
+							mUpdater.StartUpdate(eBoardSelect_1.MainSPI, 0, ChipType, FirmwareStream, offset)
 						Else
 							Program()
 						End If
@@ -388,7 +388,7 @@ Public Class FirmwarePackage
 					State = eFileSequence.Main_ControlRoom
 					mCurrentFile = mChannel
 					Dim FirmwareStream As System.IO.Stream = Open(mChannel)
-					If ChipType = eChipType.NUMONYX Then
+					If ChipType = eChipType.FLASH_32MB_Numonyx Then
 						offset = CInt(eMainFilesStartOffsetsNumonyx.Main_Channel)
 						mUpdater.SegmentSize = eNumonyxSegmentSizes.Main_Channel
 					Else
@@ -397,7 +397,7 @@ Public Class FirmwarePackage
 					End If
 					If Not FirmwareStream Is Nothing Then
 						If FirmwareStream.Length > 0 Then
-							mUpdater.StartUpdate(eBoardSelect_1.eMainAssembly, eBoardSelect_2.eNone, ChipType, FirmwareStream, offset)
+							mUpdater.StartUpdate(eBoardSelect_1.MainSPI, 0, ChipType, FirmwareStream, offset)
 						Else
 							Program()
 						End If
@@ -409,7 +409,7 @@ Public Class FirmwarePackage
 					State = eFileSequence.Main_Studio
 					mCurrentFile = mControlRoom
 					Dim FirmwareStream As System.IO.Stream = Open(mControlRoom)
-					If ChipType = eChipType.NUMONYX Then
+					If ChipType = eChipType.FLASH_32MB_Numonyx Then
 						offset = CInt(eMainFilesStartOffsetsNumonyx.Main_ControlRoom)
 						mUpdater.SegmentSize = eNumonyxSegmentSizes.Main_ControlRoom
 					Else
@@ -418,7 +418,7 @@ Public Class FirmwarePackage
 					End If
 					If Not FirmwareStream Is Nothing Then
 						If FirmwareStream.Length > 0 Then
-							mUpdater.StartUpdate(eBoardSelect_1.eMainAssembly, eBoardSelect_2.eNone, ChipType, FirmwareStream, offset)
+							mUpdater.StartUpdate(eBoardSelect_1.MainSPI, 0, ChipType, FirmwareStream, offset)
 						Else
 							Program()
 						End If
@@ -430,7 +430,7 @@ Public Class FirmwarePackage
 					State = eFileSequence.Main_MixMinus
 					mCurrentFile = mStudio
 					Dim FirmwareStream As System.IO.Stream = Open(mStudio)
-					If ChipType = eChipType.NUMONYX Then
+					If ChipType = eChipType.FLASH_32MB_Numonyx Then
 						offset = CInt(eMainFilesStartOffsetsNumonyx.Main_Studio)
 						mUpdater.SegmentSize = eNumonyxSegmentSizes.Main_Studio
 					Else
@@ -439,7 +439,7 @@ Public Class FirmwarePackage
 					End If
 					If Not FirmwareStream Is Nothing Then
 						If FirmwareStream.Length > 0 Then
-							mUpdater.StartUpdate(eBoardSelect_1.eMainAssembly, eBoardSelect_2.eNone, ChipType, FirmwareStream, offset)
+							mUpdater.StartUpdate(eBoardSelect_1.MainSPI, 0, ChipType, FirmwareStream, offset)
 						Else
 							Program()
 						End If
@@ -451,10 +451,10 @@ Public Class FirmwarePackage
 					State = eFileSequence.Logic
 					' Seeds the logic card loop, which walks eLogic1, eLogic2 and eLogic3 through
 					' mAssemblyNumber while State stays Logic.
-					mAssemblyNumber = CInt(eBoardSelect_2.eLogic1)
+					mAssemblyNumber = CInt(eBoardSelect_2.Logic_1)
 					mCurrentFile = mMixMinus
 					Dim FirmwareStream As System.IO.Stream = Open(mMixMinus)
-					If ChipType = eChipType.NUMONYX Then
+					If ChipType = eChipType.FLASH_32MB_Numonyx Then
 						offset = CInt(eMainFilesStartOffsetsNumonyx.Main_MixMinus)
 						mUpdater.SegmentSize = eNumonyxSegmentSizes.Main_MixMinus
 					Else
@@ -463,7 +463,7 @@ Public Class FirmwarePackage
 					End If
 					If Not FirmwareStream Is Nothing Then
 						If FirmwareStream.Length > 0 Then
-							mUpdater.StartUpdate(eBoardSelect_1.eMainAssembly, eBoardSelect_2.eNone, ChipType, FirmwareStream, offset)
+							mUpdater.StartUpdate(eBoardSelect_1.MainSPI, 0, ChipType, FirmwareStream, offset)
 						Else
 							Program()
 						End If
@@ -480,21 +480,21 @@ Public Class FirmwarePackage
 					' have a (dropdown) selection menu and therefore does not appear in
 					' card order listing.  THIS IS THE REAL PROGRAMMING REASON FOR THE uCard Inventory list.
 					Select Case mAssemblyNumber
-						Case eBoardSelect_2.eLogic1 'mAssemblyNumber = 8 implicitly
-							BoardSelect = eBoardSelect_2.eLogic1
-							If mInventory.LogicAssemblies(0) <> Protocol.eAssemblies.Unknown Then
+						Case eBoardSelect_2.Logic_1 'mAssemblyNumber = 8 implicitly
+							BoardSelect = eBoardSelect_2.Logic_1
+							If mInventory.LogicAssemblies(0) <> Protocol.eAssemblies.NotInstalled Then
 								CreateAssemblyInventory = True
 							End If
-							NextBoardSelectValue = eBoardSelect_2.eLogic2
-						Case eBoardSelect_2.eLogic2
-							BoardSelect = eBoardSelect_2.eLogic2
-							If mInventory.LogicAssemblies(1) <> Protocol.eAssemblies.Unknown Then
+							NextBoardSelectValue = eBoardSelect_2.Logic_2
+						Case eBoardSelect_2.Logic_2
+							BoardSelect = eBoardSelect_2.Logic_2
+							If mInventory.LogicAssemblies(1) <> Protocol.eAssemblies.NotInstalled Then
 								CreateAssemblyInventory = True
 							End If
-							NextBoardSelectValue = eBoardSelect_2.eLogic3
-						Case eBoardSelect_2.eLogic3
-							BoardSelect = eBoardSelect_2.eLogic3
-							If mInventory.LogicAssemblies(2) <> Protocol.eAssemblies.Unknown Then
+							NextBoardSelectValue = eBoardSelect_2.Logic_3
+						Case eBoardSelect_2.Logic_3
+							BoardSelect = eBoardSelect_2.Logic_3
+							If mInventory.LogicAssemblies(2) <> Protocol.eAssemblies.NotInstalled Then
 								CreateAssemblyInventory = True
 							End If
 
@@ -503,7 +503,7 @@ Public Class FirmwarePackage
 							' will work given the current code base.  
 							'
 							State = eFileSequence.Audio
-							NextBoardSelectValue = eBoardSelect_2.eAudio1
+							NextBoardSelectValue = eBoardSelect_2.Audio_1
 					End Select
 
 #End Region
@@ -518,7 +518,7 @@ Public Class FirmwarePackage
 							' Card, control surface and meter boards all use a segment size of
 							' 100.
 							mUpdater.SegmentSize = 100
-							mUpdater.StartUpdate(eBoardSelect_1.eCardAssembly, BoardSelect, eChipType.LOGIC, FirmwareStream, 0)
+							mUpdater.StartUpdate(0, BoardSelect, eChipType.FLASH_2MB, FirmwareStream, 0)
 							mAssemblyNumber = CInt(NextBoardSelectValue)
 						Else
 							mAssemblyNumber = CInt(NextBoardSelectValue)
@@ -531,24 +531,24 @@ Public Class FirmwarePackage
 
 				Case eFileSequence.Audio
 					Select Case mAssemblyNumber
-						Case CInt(eBoardSelect_2.eAudio1)  ' mAssemblyNumber = 1
-							BoardSelect = eBoardSelect_2.eAudio1
+						Case CInt(eBoardSelect_2.Audio_1)  ' mAssemblyNumber = 1
+							BoardSelect = eBoardSelect_2.Audio_1
 							' Audio slots are flashed only when they report exactly
 							' Audio_BlackFin_ByDB. Any other assembly, including Unknown, is
 							' skipped.
-							If mInventory.AudioAssemblies(0) = Protocol.eAssemblies.Audio_BlackFin_ByDB Then
+							If mInventory.AudioAssemblies(0) = Protocol.eAssemblies.USB Then
 								CreateAssemblyInventory = True
 							End If
-							NextBoardSelectValue = eBoardSelect_2.eAudio2
-						Case eBoardSelect_2.eAudio2 ' mAssemblyNumber = 2
-							BoardSelect = eBoardSelect_2.eAudio2
-							If mInventory.AudioAssemblies(1) = Protocol.eAssemblies.Audio_BlackFin_ByDB Then
+							NextBoardSelectValue = eBoardSelect_2.Audio_2
+						Case eBoardSelect_2.Audio_2 ' mAssemblyNumber = 2
+							BoardSelect = eBoardSelect_2.Audio_2
+							If mInventory.AudioAssemblies(1) = Protocol.eAssemblies.USB Then
 								CreateAssemblyInventory = True
 							End If
-							NextBoardSelectValue = eBoardSelect_2.eAudio3
-						Case eBoardSelect_2.eAudio3 ' mAssemblyNumber = 4
-							BoardSelect = eBoardSelect_2.eAudio3
-							If mInventory.AudioAssemblies(2) = Protocol.eAssemblies.Audio_BlackFin_ByDB Then
+							NextBoardSelectValue = eBoardSelect_2.Audio_3
+						Case eBoardSelect_2.Audio_3 ' mAssemblyNumber = 4
+							BoardSelect = eBoardSelect_2.Audio_3
+							If mInventory.AudioAssemblies(2) = Protocol.eAssemblies.USB Then
 								CreateAssemblyInventory = True
 							End If
 							' After the third audio slot the sequence goes on to the control
@@ -561,7 +561,7 @@ Public Class FirmwarePackage
 					If Not FirmwareStream Is Nothing And CreateAssemblyInventory Then
 						If FirmwareStream.Length > 0 Then
 							mUpdater.SegmentSize = 100
-							mUpdater.StartUpdate(eBoardSelect_1.eCardAssembly, BoardSelect, eChipType.BLACKFIN, FirmwareStream, 0)
+							mUpdater.StartUpdate(0, BoardSelect, eChipType.FLASH_2MB_A, FirmwareStream, 0)
 							mAssemblyNumber = CInt(NextBoardSelectValue)
 						Else
 							mAssemblyNumber = CInt(NextBoardSelectValue)
@@ -581,7 +581,7 @@ Public Class FirmwarePackage
 					If Not FirmwareStream Is Nothing Then
 						If FirmwareStream.Length > 0 Then
 							mUpdater.SegmentSize = 100
-							mUpdater.StartUpdate(eBoardSelect_1.eControlSurface, eBoardSelect_2.eNone, eChipType.LOGIC, FirmwareStream, 0)
+							mUpdater.StartUpdate(eBoardSelect_1.ControlSurface, 0, eChipType.FLASH_2MB, FirmwareStream, 0)
 						Else
 							Program()
 						End If
@@ -598,7 +598,7 @@ Public Class FirmwarePackage
 					If Not FirmwareStream Is Nothing And UseMeterCode = True Then
 						If FirmwareStream.Length > 0 Then
 							mUpdater.SegmentSize = 100
-							mUpdater.StartUpdate(eBoardSelect_1.eMeterAssembly, eBoardSelect_2.eNone, eChipType.LOGIC, FirmwareStream, 0)
+							mUpdater.StartUpdate(eBoardSelect_1.Meter, 0, eChipType.FLASH_2MB, FirmwareStream, 0)
 						Else
 							Program()
 						End If
@@ -609,7 +609,7 @@ Public Class FirmwarePackage
 				Case eFileSequence.Stop
 					' The completion event carries Nothing as the file. State stays Stop, so any
 					' further Program call raises it again until ResetState is called.
-					Dim upDateArgs As New FPGAUpdateEventArgs(eFPGAUpdateEventID.eDone, 0, "Finished all files")
+					Dim upDateArgs As New FPGAUpdateEventArgs(eFPGAUpdateEventID.AllComplete, 0, "Finished all files")
 					RaiseEvent FileProgress(Nothing, upDateArgs)
 
 				' Start and any other value fall back to Idle without flashing anything.
@@ -749,7 +749,7 @@ Public Class FirmwarePackage
 		' Get the file that generated this event
 		RaiseEvent FileProgress(mCurrentFile, e)
 		' Against the file that goes with that event
-		If e.EId = eFPGAUpdateEventID.eFileComplete Then
+		If e.EId = eFPGAUpdateEventID.Complete Then
 			Program()
 		End If
 

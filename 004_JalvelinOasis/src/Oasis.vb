@@ -87,7 +87,7 @@ Public Class Oasis
            End If
        End Sub
        Private Sub HandleFTDIEvents(ByVal sender As Object, ByVal args As FtdiEventArgs)
-           If args.EId = eFtdiEventID.Connected Then 'New device
+           If args.EId = eFtdiEventID.AddFtdi Then 'New device
                ' Only serial numbers starting with "Z0" are treated as a console. Other devices
                ' are ignored.
                If Not args.SerialNumber.StartsWith("Z0") Then
@@ -131,9 +131,9 @@ Public Class Oasis
            Select Case message.EId
                Case Jalvelin.Common.eProtocolEventID.ProtocolError
                    RecoverFromProtocolError()
-               Case Jalvelin.Common.eProtocolEventID.RcvdNewProtocolMessage
+               Case Jalvelin.Common.eProtocolEventID.MsgReceived
                    HandleOasisResponses(message.MsgBuffer)
-               Case Jalvelin.Common.eProtocolEventID.SendFailure
+               Case Jalvelin.Common.eProtocolEventID.FtdiReadError
                    RecoverFromProtocolError()
            End Select
        End Sub
@@ -267,7 +267,7 @@ Public Class Oasis
 				'Some status commands (sys inv status) are handeled special in this case. Others are fed back as-is
 				Dim SendEvent As Boolean = True
 				Select Case oResponse.Opcode
-					Case Protocol.eOpcodes.SYS_INV_STATUS_RESP
+					Case Protocol.eOpcodes.SRR_SystemInventoryStatus
                            mInventory.Update(CType(oResponse, SResp_SystemInventoryStatus))
                            If mSaveState AndAlso mConfigWriter IsNot Nothing Then
                                mConfigWriter.SaveStatus(oResponse)
@@ -283,16 +283,16 @@ Public Class Oasis
                                'Get the latest state of the box each time it is plugged in
                                RequestCurrentStateOfOasis()
                            End If
-                       ' The Ethernet ports reply is neither reported to the user nor written to
-                       ' a save file.
-                       Case Protocol.eOpcodes.AUDIO_IP_REQUEST_ETHERNET_PORTS_RESP
+                       ' FPGA update status replies are consumed by CFPGAUpdate while flashing:
+                       ' they are neither reported to the user nor written to a save file.
+                       Case Protocol.eOpcodes.SRR_FPGAUpdateStatus
                            SendEvent = False
                        Case Else
                            If mSaveState AndAlso mConfigWriter IsNot Nothing Then
                                mConfigWriter.SaveStatus(oResponse)
                                ' Saving ends only when this opcode arrives. Until then mSaveState
                                ' stays True and every other response is added to the file.
-                               If oResponse.Opcode = Protocol.eOpcodes.AUDIO_IP_REQUEST_INTERNAL_GPIS_RESP Then   'Last one
+                               If oResponse.Opcode = Protocol.eOpcodes.SRR_SystemFirmware Then   'Last one
                                    mConfigWriter.WriteFile()
                                    mSaveState = False
                                    RaiseEvent OasisConfigFileOperationStatus(Me, ConfigOperationType.eSave)    'Notify that config has been saved
@@ -340,48 +340,48 @@ Public Class Oasis
                        DoIssueOasisCommands(oRequestSwap)
                        oRequestSourceAndBehavior.ChannelId = oRequestSwap.ChannelId
                        'Disect prior the input ID is zero to set the src and beh
-                       oRequestSourceAndBehavior.InputId = Protocol.eInputIDs.MicBalancedAESOptical
+                       oRequestSourceAndBehavior.InputId = Protocol.eInputIDs.Input_1
                        DoIssueOasisCommands(oRequestSourceAndBehavior)
-                       oRequestSourceAndBehavior.InputId = Protocol.eInputIDs.LineBalancedAESOptical
+                       oRequestSourceAndBehavior.InputId = Protocol.eInputIDs.Input_2
                        DoIssueOasisCommands(oRequestSourceAndBehavior)
                        oRequestModality.ChannelId = oRequestSwap.ChannelId
                        'Set the modality
-                       oRequestModality.InputId = Protocol.eInputIDs.MicBalancedAESOptical
+                       oRequestModality.InputId = Protocol.eInputIDs.Input_1
                        DoIssueOasisCommands(oRequestModality)
-                       oRequestModality.InputId = Protocol.eInputIDs.LineBalancedAESOptical
+                       oRequestModality.InputId = Protocol.eInputIDs.Input_2
                        DoIssueOasisCommands(oRequestModality)
                        ' HUI assemblies get one mic level request and one line level request on
                        ' the line input. Other assemblies get a line level request for both
                        ' inputs.
-                       If mInventory(i) = Protocol.eAssemblies.HUI Then
+                       If mInventory(i) = Protocol.eAssemblies.MicPre Then
                            'Get mic levels
                            oRequestMicLevel.ChannelId = oRequestSwap.ChannelId
                            DoIssueOasisCommands(oRequestMicLevel)
                            'Line level
                            oRequestLineLevel.ChannelId = oRequestSwap.ChannelId
-                           oRequestLineLevel.InputId = Protocol.eInputIDs.LineBalancedAESOptical
+                           oRequestLineLevel.InputId = Protocol.eInputIDs.Input_2
                            DoIssueOasisCommands(oRequestLineLevel)
                        Else
                            oRequestLineLevel.ChannelId = oRequestSwap.ChannelId
-                           oRequestLineLevel.InputId = Protocol.eInputIDs.MicBalancedAESOptical
+                           oRequestLineLevel.InputId = Protocol.eInputIDs.Input_1
                            DoIssueOasisCommands(oRequestLineLevel)
-                           oRequestLineLevel.InputId = Protocol.eInputIDs.LineBalancedAESOptical
+                           oRequestLineLevel.InputId = Protocol.eInputIDs.Input_2
                            DoIssueOasisCommands(oRequestLineLevel)
                        End If
                        oRequestMute.ChannelId = oRequestSwap.ChannelId
                        'Have to set both inputs
-                       oRequestMute.InputId = Protocol.eInputIDs.MicBalancedAESOptical
+                       oRequestMute.InputId = Protocol.eInputIDs.Input_1
                        DoIssueOasisCommands(oRequestMute)
-                       oRequestMute.InputId = Protocol.eInputIDs.LineBalancedAESOptical
+                       oRequestMute.InputId = Protocol.eInputIDs.Input_2
                        DoIssueOasisCommands(oRequestMute)
                        'Logic inputs
                        oRequestLocalLogic.ChannelId = oRequestSwap.ChannelId
                        DoIssueOasisCommands(oRequestLocalLogic)
                        oRequestLogicProperties.ChannelId = oRequestSwap.ChannelId
                        'Dual channels
-                       oRequestLogicProperties.InputId = Protocol.eInputIDs.MicBalancedAESOptical
+                       oRequestLogicProperties.InputId = Protocol.eInputIDs.Input_1
                        DoIssueOasisCommands(oRequestLogicProperties)
-                       oRequestLogicProperties.InputId = Protocol.eInputIDs.LineBalancedAESOptical
+                       oRequestLogicProperties.InputId = Protocol.eInputIDs.Input_2
                        DoIssueOasisCommands(oRequestLogicProperties)
                    Next
                End If

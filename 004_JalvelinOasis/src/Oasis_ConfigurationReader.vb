@@ -203,11 +203,11 @@ Public Class Oasis_ConfigurationReader
                 Case "stereo"
                     mode = Jalvelin.Oasis.Protocol.eMonitorMode.Stereo
                 Case "l"
-                    mode = Jalvelin.Oasis.Protocol.eMonitorMode.L
+                    mode = Jalvelin.Oasis.Protocol.eMonitorMode.Left
                 Case "r"
-                    mode = Jalvelin.Oasis.Protocol.eMonitorMode.R
+                    mode = Jalvelin.Oasis.Protocol.eMonitorMode.Right
                 Case "lr"
-                    mode = Jalvelin.Oasis.Protocol.eMonitorMode.LR
+                    mode = Jalvelin.Oasis.Protocol.eMonitorMode.LeftRightSum
                 Case Else
                     mode = Jalvelin.Oasis.Protocol.eMonitorMode.Stereo
             End Select
@@ -229,13 +229,13 @@ Public Class Oasis_ConfigurationReader
         If (Not outputNode Is Nothing) Then
             Select Case outputNode.InnerText
                 Case "monitor"
-                    mode = Protocol.eMonitorOutputs.ControlRoomStudio
+                    mode = Protocol.eMonitorOutputs.Monitor
                 Case "guest"
                     mode = Protocol.eMonitorOutputs.Guest
                 Case "host"
                     mode = Protocol.eMonitorOutputs.Host
                 Case Else
-                    mode = Protocol.eMonitorOutputs.ControlRoomStudio
+                    mode = Protocol.eMonitorOutputs.Monitor
             End Select
         Else
             mode = -1
@@ -255,9 +255,9 @@ Public Class Oasis_ConfigurationReader
                 Case "local"
                     source = Protocol.eInputSources.Local
                 Case "net"
-                    source = Protocol.eInputSources.NetUSB
+                    source = Protocol.eInputSources.Network
                 Case "USBExt"
-                    source = Protocol.eInputSources.Ext_USBGPIO2
+                    source = Protocol.eInputSources.USBExt
                 Case Else
                     source = Protocol.eInputSources.Local
             End Select
@@ -296,53 +296,53 @@ Public Class Oasis_ConfigurationReader
         telcoSource = xmlNode.SelectSingleNode("telcoSources/" + nodeName)
         Select Case telcoSource.InnerText
             Case "1A"
-                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Telco1A
+                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Input1A
             Case "1B"
-                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Telco1B
+                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Input1B
             Case "2A"
-                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Telco2A
+                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Input2A
             Case "2B"
-                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Telco2B
+                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Input2B
             Case "3A"
-                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Telco3A
+                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Input3A
             Case "3B"
-                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Telco3B
+                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Input3B
             Case "4A"
-                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Telco4A
+                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Input4A
             Case "4B"
-                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Telco4B
+                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Input4B
             Case "5A"
-                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Telco5A
+                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Input5A
             Case "5B"
-                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Telco5B
+                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Input5B
             Case "6A"
-                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Telco6A
+                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Input6A
             Case "6B"
-                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Telco6B
+                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Input6B
             Case "7A"
-                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Telco7A
+                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Input7A
             Case "7B"
-                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Telco7B
+                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Input7B
             Case "8A"
-                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Telco8A
+                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Input8A
             Case "8B"
-                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Telco8B
+                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Input8B
             Case "9A"
-                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Telco9A
+                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Input9A
             Case "9B"
-                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Telco9B
+                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Input9B
             Case "10A"
-                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Telco10A
+                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Input10A
             Case "10B"
-                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Telco10B
+                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Input10B
             Case "11A"
-                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Telco11A
+                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Input11A
             Case "11B"
-                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Telco11B
+                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Input11B
             Case "12A"
-                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Telco12A
+                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Input12A
             Case "12B"
-                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Telco12B
+                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Input12B
             Case Else
                 selectedSource = 0
         End Select
@@ -363,9 +363,9 @@ Public Class Oasis_ConfigurationReader
         Else
             Select Case selectedNode.InnerText
                 Case "48.0"
-                    rate = Protocol.eSampleRates.Rate48
+                    rate = Protocol.eSampleRates.SR_48
                 Case Else
-                    rate = Protocol.eSampleRates.Rate44
+                    rate = Protocol.eSampleRates.SR_44_1
             End Select
         End If
         Return rate
@@ -382,7 +382,7 @@ Public Class Oasis_ConfigurationReader
         selectedNode = xmlNode.SelectSingleNode(channel)
         If selectedNode Is Nothing Then
             ReportConfigurationFileError("Program Output Modality missing for  " & channel)
-            modality = Protocol.eAudioMode.Inactive
+            modality = Protocol.eAudioMode.notSet
         Else
             Select Case selectedNode.InnerText
                 Case "mono"
@@ -467,7 +467,7 @@ Public Class Oasis_ConfigurationReader
             ElseIf xmlSourceNode.InnerText = "advanced" Then
                 permissionMApMessage.VistaMax = Protocol.eVistaMaxPermissions.Advanced
             Else
-                permissionMApMessage.VistaMax = Protocol.eVistaMaxPermissions.None
+                permissionMApMessage.VistaMax = Protocol.eVistaMaxPermissions.Disabled
             End If
             RaiseEvent ConfigurationData(Me, permissionMApMessage)
 
@@ -486,15 +486,15 @@ Public Class Oasis_ConfigurationReader
                 ' Exactly 3 selects three input groups; any other number selects two. If the
                 ' information node is absent, frameSize keeps its default value.
                 If Convert.ToUInt16(xmlSourceNode.InnerText) = 3 Then
-                    frameSize = Protocol.eFrameSize.ThreeInputGroups
+                    frameSize = Protocol.eFrameSize.ThreeGroups
                 Else
-                    frameSize = Protocol.eFrameSize.TwoInputGroups
+                    frameSize = Protocol.eFrameSize.TwoGroups
                 End If
             End If
             inventoryMessage = New SResp_SystemInventoryStatus
             inventoryMessage.FrameSize = frameSize
             ' The main assembly is always reported as Primary.
-            inventoryMessage.Main = Protocol.eMainAssemblyFlash.Primary
+            inventoryMessage.Main = Protocol.eMainAssemblyFlash.Atmel
 
             ' groupNodeList must keep holding this inputGroup list until the channel pass
             ' below has finished, because that pass walks the same list again. Do not reassign
@@ -520,18 +520,18 @@ Public Class Oasis_ConfigurationReader
                 ' Both "notPresent" and unrecognised text end up as NotPresent.
                 Select Case xmlSourceNode.InnerText
                     Case "analogMicLine"
-                        ag = Protocol.eAssemblies.AnalogMicLine
+                        ag = Protocol.eAssemblies.MicPre
                     Case "analogLine"
-                        ag = Protocol.eAssemblies.AnalogLine
+                        ag = Protocol.eAssemblies.Analog
                     Case "digitalAES"
-                        ag = Protocol.eAssemblies.AES3
+                        ag = Protocol.eAssemblies.Digital
                     Case "digitalUSBAES"
-                        ag = Protocol.eAssemblies.USB_3i2oAES
+                        ag = Protocol.eAssemblies.USB
                     Case "notPresent"
-                        ag = Protocol.eAssemblies.NotPresent
+                        ag = Protocol.eAssemblies.NotInstalled
                         foundAnInput = False
                     Case Else
-                        ag = Protocol.eAssemblies.NotPresent
+                        ag = Protocol.eAssemblies.NotInstalled
                 End Select
 
                 ' Positions other than 1–3 are ignored. A later group with the same position
@@ -539,24 +539,24 @@ Public Class Oasis_ConfigurationReader
                 Select Case groupPosition
                     Case 1
                         If Not foundAnInput Then
-                            inventoryMessage.AudioAssy_1 = Protocol.eAssemblies.NotPresent
+                            inventoryMessage.AudioAssy_1 = Protocol.eAssemblies.NotInstalled
                         Else
                             inventoryMessage.AudioAssy_1 = ag
                         End If
                     Case 2
                         If Not foundAnInput Then
-                            inventoryMessage.AudioAssy_2 = Protocol.eAssemblies.NotPresent
+                            inventoryMessage.AudioAssy_2 = Protocol.eAssemblies.NotInstalled
                         Else
                             inventoryMessage.AudioAssy_2 = ag
                         End If
                     Case 3
                         ' In a two-group frame, position 3 is always reported as not present,
                         ' whatever its groupType says.
-                        If frameSize = Jalvelin.Oasis.Protocol.eFrameSize.TwoInputGroups Then
-                            inventoryMessage.AudioAssy_3 = Protocol.eAssemblies.NotPresent
+                        If frameSize = Jalvelin.Oasis.Protocol.eFrameSize.TwoGroups Then
+                            inventoryMessage.AudioAssy_3 = Protocol.eAssemblies.NotInstalled
                         Else
                             If Not foundAnInput Then
-                                inventoryMessage.AudioAssy_3 = Protocol.eAssemblies.NotPresent
+                                inventoryMessage.AudioAssy_3 = Protocol.eAssemblies.NotInstalled
                             Else
                                 inventoryMessage.AudioAssy_3 = ag
                             End If
@@ -601,15 +601,15 @@ Public Class Oasis_ConfigurationReader
                 xmlSourceNode = xmlNode.SelectSingleNode("groupType")
                 Select Case xmlSourceNode.InnerText
                     Case "analogMicLine"
-                        ag = Protocol.eAssemblies.AnalogMicLine
+                        ag = Protocol.eAssemblies.MicPre
                     Case "analogLine"
-                        ag = Protocol.eAssemblies.AnalogLine
+                        ag = Protocol.eAssemblies.Analog
                     Case "digitalAES"
-                        ag = Protocol.eAssemblies.AES3
+                        ag = Protocol.eAssemblies.Digital
                     Case "digitalUSBAES"
-                        ag = Protocol.eAssemblies.USB_3i2oAES
+                        ag = Protocol.eAssemblies.USB
                     Case Else
-                        ag = Protocol.eAssemblies.NotPresent
+                        ag = Protocol.eAssemblies.NotInstalled
                 End Select
                 ' get the channel nodes from this input group
                 channelNodeList = xmlNode.SelectNodes("channel")
@@ -656,7 +656,7 @@ Public Class Oasis_ConfigurationReader
                     modalityMessage = New CMD_AudioInputControl_Modality
                     If Not channelSourceNode Is Nothing Then
                         modalityMessage.ChannelID = CByte(Protocol.BuildChannelIdFromChannelAndGroup(channelIndex, groupPosition))
-                        modalityMessage.InputId = Protocol.eInputIDs.InputID1
+                        modalityMessage.InputId = Protocol.eInputIDs.Input_1
                         ' GetModality returns False only when the mode entry is absent;
                         ' unknown mode text becomes L.
                         If GetModality(channelSourceNode, modalityMessage) Then
@@ -670,7 +670,7 @@ Public Class Oasis_ConfigurationReader
                     channelSourceNode = channelWorkingNode.SelectSingleNode("modality/column2")
                     If Not channelSourceNode Is Nothing Then
                         modalityMessage.ChannelID = CByte(Protocol.BuildChannelIdFromChannelAndGroup(channelIndex, groupPosition))
-                        modalityMessage.InputId = Protocol.eInputIDs.InputID2
+                        modalityMessage.InputId = Protocol.eInputIDs.Input_2
                         If GetModality(channelSourceNode, modalityMessage) Then
                             RaiseEvent ConfigurationData(Me, modalityMessage)
                         Else
@@ -691,7 +691,7 @@ Public Class Oasis_ConfigurationReader
                             ' For a mic-line group, column 1 becomes a mic trim and its
                             ' consumer entry is never read. Column 2 below is always sent as a
                             ' line trim.
-                            If (ag = Protocol.eAssemblies.AnalogMicLine) Then
+                            If (ag = Protocol.eAssemblies.MicPre) Then
                                 ' mic trim
                                 micLevelMessage = New CMD_AudioInputControl_MicLevelTrim
                                 micLevelMessage.ChannelID = CByte(Protocol.BuildChannelIdFromChannelAndGroup(channelIndex, groupPosition))
@@ -702,7 +702,7 @@ Public Class Oasis_ConfigurationReader
                                 RaiseEvent ConfigurationData(Me, micLevelMessage)
                             Else    ' line level trim
                                 lineLevelMessage.ChannelID = CByte(Protocol.BuildChannelIdFromChannelAndGroup(channelIndex, groupPosition))
-                                lineLevelMessage.InputId = Protocol.eInputIDs.InputID1
+                                lineLevelMessage.InputId = Protocol.eInputIDs.Input_1
                                 lineLevelMessage.GainTrim = CByte(Convert.ToInt16(channelSourceNode.InnerText, 10))
                                 channelSourceNode = channelWorkingNode.SelectSingleNode("levelAdjust/column1/consumer")
                                 If Not channelSourceNode Is Nothing Then
@@ -727,7 +727,7 @@ Public Class Oasis_ConfigurationReader
                         channelSourceNode = channelWorkingNode.SelectSingleNode("levelAdjust/column2/level")
                         If Not channelSourceNode Is Nothing Then
                             lineLevelMessage.ChannelID = CByte(Protocol.BuildChannelIdFromChannelAndGroup(channelIndex, groupPosition))
-                            lineLevelMessage.InputId = Protocol.eInputIDs.InputID2
+                            lineLevelMessage.InputId = Protocol.eInputIDs.Input_2
                             lineLevelMessage.GainTrim = CByte(Convert.ToInt16(channelSourceNode.InnerText, 10))
                             channelSourceNode = channelWorkingNode.SelectSingleNode("levelAdjust/column2/consumer")
                             If Not channelSourceNode Is Nothing Then
@@ -750,7 +750,7 @@ Public Class Oasis_ConfigurationReader
                         channelSourceNode = channelWorkingNode.SelectSingleNode("muteLocation/column1/mute")
                         If Not channelSourceNode Is Nothing Then
                             muteLocationMessage.ChannelID = CByte(Protocol.BuildChannelIdFromChannelAndGroup(channelIndex, groupPosition))
-                            muteLocationMessage.InputId = Protocol.eInputIDs.InputID1
+                            muteLocationMessage.InputId = Protocol.eInputIDs.Input_1
                             ' Unrecognised mute text falls back to NoMute.
                             Select Case channelSourceNode.InnerText
                                 Case "controlRoom"
@@ -760,7 +760,7 @@ Public Class Oasis_ConfigurationReader
                                 Case "noMute"
                                     muteLocationMessage.MuteLocation = Protocol.eMuteLocations.NoMute
                                 Case "micNoMute"
-                                    muteLocationMessage.MuteLocation = Protocol.eMuteLocations.MicNoMute
+                                    muteLocationMessage.MuteLocation = Protocol.eMuteLocations.MicBehaviorNoMute
                                 Case Else
                                     muteLocationMessage.MuteLocation = Protocol.eMuteLocations.NoMute
                             End Select
@@ -775,7 +775,7 @@ Public Class Oasis_ConfigurationReader
                         channelSourceNode = channelWorkingNode.SelectSingleNode("muteLocation/column2/mute")
                         If Not channelSourceNode Is Nothing Then
                             muteLocationMessage.ChannelID = CByte(Protocol.BuildChannelIdFromChannelAndGroup(channelIndex, groupPosition))
-                            muteLocationMessage.InputId = Protocol.eInputIDs.InputID2
+                            muteLocationMessage.InputId = Protocol.eInputIDs.Input_2
                             Select Case channelSourceNode.InnerText
                                 Case "controlRoom"
                                     muteLocationMessage.MuteLocation = Protocol.eMuteLocations.ControlRoom
@@ -784,7 +784,7 @@ Public Class Oasis_ConfigurationReader
                                 Case "noMute"
                                     muteLocationMessage.MuteLocation = Protocol.eMuteLocations.NoMute
                                 Case "micNoMute"
-                                    muteLocationMessage.MuteLocation = Protocol.eMuteLocations.MicNoMute
+                                    muteLocationMessage.MuteLocation = Protocol.eMuteLocations.MicBehaviorNoMute
                                 Case Else
                                     muteLocationMessage.MuteLocation = Protocol.eMuteLocations.NoMute
                             End Select
@@ -810,9 +810,9 @@ Public Class Oasis_ConfigurationReader
                             ' Only the exact text "1" selects Local1; anything else selects
                             ' Local2.
                             If channelSourceNode.InnerText = "1" Then
-                                localLogicSelectMessage.LocalLogicSelect = Protocol.eLocalLogicSelect.Local1
+                                localLogicSelectMessage.LocalLogicSelect = Protocol.eLocalLogicSelect.Input_1
                             Else
-                                localLogicSelectMessage.LocalLogicSelect = Protocol.eLocalLogicSelect.Local2
+                                localLogicSelectMessage.LocalLogicSelect = Protocol.eLocalLogicSelect.Input_2
                             End If
                             RaiseEvent ConfigurationData(Me, localLogicSelectMessage)
                         End If
@@ -823,7 +823,7 @@ Public Class Oasis_ConfigurationReader
                             ' ChannelID and InputId must be set before GetLogicProperties
                             ' runs, because its error text is built from them.
                             logicMessage.ChannelID = CByte(Protocol.BuildChannelIdFromChannelAndGroup(channelIndex, groupPosition))
-                            logicMessage.InputId = Protocol.eInputIDs.InputID1
+                            logicMessage.InputId = Protocol.eInputIDs.Input_1
                             If GetLogicProperties(channelSourceNode, logicMessage) Then
                                 RaiseEvent ConfigurationData(Me, logicMessage)
                             Else
@@ -836,7 +836,7 @@ Public Class Oasis_ConfigurationReader
                         channelSourceNode = channelWorkingNode.SelectSingleNode("logic/column2")
                         If Not channelSourceNode Is Nothing Then
                             logicMessage.ChannelID = CByte(Protocol.BuildChannelIdFromChannelAndGroup(channelIndex, groupPosition))
-                            logicMessage.InputId = Protocol.eInputIDs.InputID2
+                            logicMessage.InputId = Protocol.eInputIDs.Input_2
                             If GetLogicProperties(channelSourceNode, logicMessage) Then
                                 RaiseEvent ConfigurationData(Me, logicMessage)
                             Else
@@ -859,7 +859,7 @@ Public Class Oasis_ConfigurationReader
                             Return False
                         Else
                             sourceAndBehaviorMessage.ChannelID = CByte(Protocol.BuildChannelIdFromChannelAndGroup(channelIndex, groupPosition))
-                            sourceAndBehaviorMessage.InputId = Protocol.eInputIDs.InputID1
+                            sourceAndBehaviorMessage.InputId = Protocol.eInputIDs.Input_1
                             sourceAndBehaviorMessage.Source = GetInputSource(channelSourceNode)
                         End If
 
@@ -873,7 +873,7 @@ Public Class Oasis_ConfigurationReader
                         RaiseEvent ConfigurationData(Me, sourceAndBehaviorMessage)
                     End If
 
-                    sourceAndBehaviorMessage.InputId = Protocol.eInputIDs.InputID2
+                    sourceAndBehaviorMessage.InputId = Protocol.eInputIDs.Input_2
                     channelSourceNode = channelWorkingNode.SelectSingleNode("input/column2")
                     If Not channelSourceNode Is Nothing Then
                         channelSourceNode = channelWorkingNode.SelectSingleNode("input/column2/source")
@@ -934,13 +934,13 @@ Public Class Oasis_ConfigurationReader
             Else
                 Select Case xmlSourceNode.InnerText
                     Case "cue-mon"
-                        cr_MonitorControlMessage.AutoCue = Protocol.eHeadphonesAutoCue.Disable
+                        cr_MonitorControlMessage.AutoCue = Protocol.eHeadphonesAutoCue.CueMon
                     Case "cue"
-                        cr_MonitorControlMessage.AutoCue = Protocol.eHeadphonesAutoCue.Enabled
+                        cr_MonitorControlMessage.AutoCue = Protocol.eHeadphonesAutoCue.Cue
                     Case "defeat"
-                        cr_MonitorControlMessage.AutoCue = Protocol.eHeadphonesAutoCue.Defeated
+                        cr_MonitorControlMessage.AutoCue = Protocol.eHeadphonesAutoCue.Defeat
                     Case Else
-                        cr_MonitorControlMessage.AutoCue = Protocol.eHeadphonesAutoCue.Disable
+                        cr_MonitorControlMessage.AutoCue = Protocol.eHeadphonesAutoCue.CueMon
                 End Select
 
             End If
@@ -1009,7 +1009,7 @@ Public Class Oasis_ConfigurationReader
                     ' the input, so both inputs non-local give External1 + External2. If
                     ' inputs is absent, ExternalInputs keeps its default.
                     If xmlSourceNode.InnerText <> "local" Then
-                        externalIoMessage.ExternalInputs = Protocol.eExternalInputs.External1
+                        externalIoMessage.ExternalInputs = Protocol.eExternalInputs.Input_1
                     End If
                 End If
                 xmlSourceNode = xmlNode.SelectSingleNode("extInput2")
@@ -1018,7 +1018,7 @@ Public Class Oasis_ConfigurationReader
                     Return False
                 Else
                     If xmlSourceNode.InnerText <> "local" Then
-                        externalIoMessage.ExternalInputs += Protocol.eExternalInputs.External2
+                        externalIoMessage.ExternalInputs += Protocol.eExternalInputs.Input_2
                     End If
                 End If
             End If
@@ -1033,15 +1033,15 @@ Public Class Oasis_ConfigurationReader
                 If Not xmlSourceNode Is Nothing Then
                     Select Case xmlSourceNode.InnerText
                         Case "none"
-                            externalIoMessage.USBRecordSource = Protocol.eUSBRecordSources.None
+                            externalIoMessage.USBRecordSource = Protocol.eUSBRecordSources.NotAssigned
                         Case "pgm1"
-                            externalIoMessage.USBRecordSource = Protocol.eUSBRecordSources.Pgm1
+                            externalIoMessage.USBRecordSource = Protocol.eUSBRecordSources.Program1
                         Case "pgm2"
-                            externalIoMessage.USBRecordSource = Protocol.eUSBRecordSources.Pgm2
+                            externalIoMessage.USBRecordSource = Protocol.eUSBRecordSources.Program2
                         Case "mm1"
-                            externalIoMessage.USBRecordSource = Protocol.eUSBRecordSources.MM1
+                            externalIoMessage.USBRecordSource = Protocol.eUSBRecordSources.MixMinus1
                         Case "mm2"
-                            externalIoMessage.USBRecordSource = Protocol.eUSBRecordSources.MM2
+                            externalIoMessage.USBRecordSource = Protocol.eUSBRecordSources.MixMinus2
                         Case "telrec"
                             externalIoMessage.USBRecordSource = Protocol.eUSBRecordSources.Telrec
                         ' Unrecognised usbSource text falls back to Telrec.
@@ -1101,9 +1101,9 @@ Public Class Oasis_ConfigurationReader
             ' rates below are still read.
             If Not xmlSourceNode Is Nothing Then
                 programOUtModalityMessage.Program1 = GetProgramOutputModality(xmlSourceNode, "pgm1")
-                If programOUtModalityMessage.Program1 <> Protocol.eAudioMode.Inactive Then
+                If programOUtModalityMessage.Program1 <> Protocol.eAudioMode.notSet Then
                     programOUtModalityMessage.Program2 = GetProgramOutputModality(xmlSourceNode, "pgm2")
-                    If programOUtModalityMessage.Program2 <> Protocol.eAudioMode.Inactive Then
+                    If programOUtModalityMessage.Program2 <> Protocol.eAudioMode.notSet Then
                         RaiseEvent ConfigurationData(Me, programOUtModalityMessage)
                     Else
                         ReportConfigurationFileError("Program Output Modality for pgm2 entry missing")
@@ -1150,11 +1150,11 @@ Public Class Oasis_ConfigurationReader
         Else
             Select Case channelSourceNode.InnerText
                 Case "l"
-                    oModalityMessage.Modality = Protocol.eModalities.L
+                    oModalityMessage.Modality = Protocol.eModalities.Left
                 Case "r"
-                    oModalityMessage.Modality = Protocol.eModalities.R
+                    oModalityMessage.Modality = Protocol.eModalities.Right
                 Case "lr"
-                    oModalityMessage.Modality = Protocol.eModalities.LR
+                    oModalityMessage.Modality = Protocol.eModalities.LeftRight
                 Case "split"
                     oModalityMessage.Modality = Protocol.eModalities.Split
                 Case "stereo"
@@ -1162,7 +1162,7 @@ Public Class Oasis_ConfigurationReader
                 Case "inactive"
                     oModalityMessage.Modality = Protocol.eModalities.Inactive
                 Case Else
-                    oModalityMessage.Modality = Protocol.eModalities.L
+                    oModalityMessage.Modality = Protocol.eModalities.Left
             End Select
             Return True
         End If
@@ -1203,7 +1203,7 @@ Public Class Oasis_ConfigurationReader
         Else
 
             If sourceText = "true" Then
-                oLogicPropertiesMessage.LogicProperties += Protocol.eLogicProperties.IgnoresCommands
+                oLogicPropertiesMessage.LogicProperties += Protocol.eLogicProperties.IgnoreCommands
             End If
             sourceText = GetThisNodeInnerText(xmlChannelWorkingNode, "extReady")
             If sourceText = "" Then
@@ -1235,7 +1235,7 @@ Public Class Oasis_ConfigurationReader
                         Else
 
                             If sourceText = "true" Then
-                                oLogicPropertiesMessage.LogicProperties += Protocol.eLogicProperties.ExternalStartStop
+                                oLogicPropertiesMessage.LogicProperties += Protocol.eLogicProperties.ExtStartStop
                             End If
                             sourceText = GetThisNodeInnerText(xmlChannelWorkingNode, "multiSS")
                             If sourceText = "" Then
@@ -1263,7 +1263,7 @@ Public Class Oasis_ConfigurationReader
         End If
 
         If Not bEntryFound Then
-            inputNumber = If(oLogicPropertiesMessage.InputId = Protocol.eInputIDs.InputID1, "1", "2")
+            inputNumber = If(oLogicPropertiesMessage.InputId = Protocol.eInputIDs.Input_1, "1", "2")
             ReportConfigurationFileError("Entry " + missingEntry + " is missing for column " + inputNumber + " on channel " & Protocol.GetChannelNumberFromChannelIdentifier(oLogicPropertiesMessage.ChannelID))
         End If
         Return bEntryFound

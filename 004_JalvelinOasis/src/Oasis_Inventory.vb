@@ -129,7 +129,7 @@ Public Class Oasis_Inventory
 
     Public ReadOnly Property ControlPanelFirmware() As Char
         Get
-            If Me.mControlPanel = Protocol.eAssemblies.NOT_PRESENT Then
+            If Me.mControlPanel = Protocol.eAssemblies.NotInstalled Then
                 Return "-"c
             Else
                 Return mControlPanelFirmware
@@ -138,7 +138,7 @@ Public Class Oasis_Inventory
     End Property
     Public ReadOnly Property MeterFirmware() As Char
         Get
-            If Me.mMeterAssy = Protocol.eAssemblies.NOT_PRESENT Then
+            If Me.mMeterAssy = Protocol.eAssemblies.NotInstalled Then
                 Return "-"c
             Else
                 Return mMeterFirmware
@@ -151,17 +151,17 @@ Public Class Oasis_Inventory
     ''' </summary>
     Public ReadOnly Property LogicFirmware() As String
         Get
-            If Me.mLogicAssemblies(0) = Protocol.eAssemblies.NOT_PRESENT Then
+            If Me.mLogicAssemblies(0) = Protocol.eAssemblies.NotInstalled Then
                 LogicFirmware = "-,"
             Else
                 LogicFirmware = mLogicFirmware(0) & ","
             End If
-            If Me.mLogicAssemblies(1) = Protocol.eAssemblies.NOT_PRESENT Then
+            If Me.mLogicAssemblies(1) = Protocol.eAssemblies.NotInstalled Then
                 LogicFirmware = LogicFirmware & "-,"
             Else
                 LogicFirmware = LogicFirmware & mLogicFirmware(1) & ","
             End If
-            If Me.mLogicAssemblies(2) = Protocol.eAssemblies.NOT_PRESENT Then
+            If Me.mLogicAssemblies(2) = Protocol.eAssemblies.NotInstalled Then
                 LogicFirmware = LogicFirmware & "-,"
             Else
                 LogicFirmware = LogicFirmware & mLogicFirmware(2)
@@ -170,17 +170,17 @@ Public Class Oasis_Inventory
     End Property
     Public ReadOnly Property AudioFirmware() As String
         Get
-            If Me.mAudioAssemblies(0) = Protocol.eAssemblies.NOT_PRESENT Then
+            If Me.mAudioAssemblies(0) = Protocol.eAssemblies.NotInstalled Then
                 AudioFirmware = "-,"
             Else
                 AudioFirmware = mAudioFirmware(0) & ","
             End If
-            If Me.mAudioAssemblies(1) = Protocol.eAssemblies.NOT_PRESENT Then
+            If Me.mAudioAssemblies(1) = Protocol.eAssemblies.NotInstalled Then
                 AudioFirmware = AudioFirmware & "-,"
             Else
                 AudioFirmware = AudioFirmware & mAudioFirmware(1) & ","
             End If
-            If Me.mAudioAssemblies(2) = Protocol.eAssemblies.NOT_PRESENT Then
+            If Me.mAudioAssemblies(2) = Protocol.eAssemblies.NotInstalled Then
                 AudioFirmware = AudioFirmware & "-,"
             Else
                 AudioFirmware = AudioFirmware & mAudioFirmware(2)

@@ -48,7 +48,7 @@ Public MustInherit Class StatusResponse
                     oResp = New SResp_DigitalOutputSampleRate
                 Case eOpcodes.SRR_VistaMaxLinkID
                     oResp = New SResp_VistaMaxLinkID
-                Case eOpcodes.SRR_FPGAFirmwareUpdateStatus
+                Case eOpcodes.SRR_FPGAUpdateStatus
                     oResp = New SResp_FPGAUpdateStatus
                 Case eOpcodes.SRR_SystemInventoryStatus
                     oResp = New SResp_SystemInventoryStatus
@@ -56,13 +56,13 @@ Public MustInherit Class StatusResponse
                     oResp = New SResp_AudioLevelStatus
                 Case eOpcodes.SRR_ControlSurfaceLampStatus
                     oResp = New SResp_ControlSurfaceLampStatus
-                Case eOpcodes.SRR_LoopbackControlRequest
+                Case eOpcodes.SRR_LoopbackStatus
                     oResp = New SResp_LoopbackControlRequest
                 Case eOpcodes.SRR_SystemFirmware
                     oResp = New SResp_SystemFirmware
                 Case eOpcodes.SRR_PermissionMap
                     oResp = New SResp_PermissionMap
-                Case eOpcodes.SRR_OutputModality
+                Case eOpcodes.SRR_ProgramOutputModality
                     oResp = New SResp_ProgramOutputModality
                 Case Else
                     oResp = Nothing
