@@ -1,0 +1,60 @@
+''' <summary>
+''' Sets the output mode of program 1 (byte 2) and program 2 (byte 3).
+''' </summary>
+Public Class CMD_ProgramOutputModality : Inherits Commands
+
+    Private mProgram1 As Protocol.eAudioMode
+    Private mProgram2 As Protocol.eAudioMode
+
+#Region "Object Command Overrides"
+
+    Public Overrides ReadOnly Property Opcode() As Protocol.eOpcodes
+        Get
+            Return Protocol.eOpcodes.CC_ProgramOutputModality
+        End Get
+    End Property
+
+    Public Overrides ReadOnly Property ByteCount() As Byte
+        Get
+            Return CByte(3)
+        End Get
+    End Property
+
+    Public Overrides Sub GetRawMessage(ByRef oDataBuffer() As Byte)
+        MyBase.GetRawMessage(oDataBuffer)
+        oDataBuffer(2) = CByte(mProgram1)
+        oDataBuffer(3) = CByte(mProgram2)
+    End Sub
+
+    Public Overrides Function GetResponseFromCommand() As StatusResponse
+        Dim oResp As New SResp_ProgramOutputModality
+        oResp.Program1 = mProgram1
+        oResp.Program2 = mProgram2
+        Return oResp
+    End Function
+
+#End Region 'Object Command Overrides
+
+#Region "Public Functions"
+
+    Public Property Program1() As Protocol.eAudioMode
+        Get
+            Return mProgram1
+        End Get
+        Set(ByVal Value As Protocol.eAudioMode)
+            mProgram1 = Value
+        End Set
+    End Property
+
+    Public Property Program2() As Protocol.eAudioMode
+        Get
+            Return mProgram2
+        End Get
+        Set(ByVal Value As Protocol.eAudioMode)
+            mProgram2 = Value
+        End Set
+    End Property
+
+#End Region 'Public Functions
+
+End Class
