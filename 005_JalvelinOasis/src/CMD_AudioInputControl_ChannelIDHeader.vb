@@ -38,6 +38,8 @@ Public Class CMD_AudioInputControl_ChannelIDHeader : Inherits CommandsWithChanne
         Else
             oHeader = oEncoder.GetBytes(mHeader_2)
         End If
+        ' The text goes out from byte 4, cut to the 64 bytes that ByteCount leaves.
+        Array.Copy(oHeader, 0, oDataBuffer, 4, Math.Min(oHeader.Length, oDataBuffer.Length - 4))
     End Sub
 
 

@@ -387,6 +387,11 @@ Public Class SResp_VistaMaxLinkID
     Private mDevice, mHub, mFacet As Byte
 
     Public Overrides Sub ParseRawData(ByRef oData() As Byte)
+        If ValidateMessage(oData) Then
+            mDevice = oData(2)
+            mHub = oData(3)
+            mFacet = oData(4)
+        End If
     End Sub
 
     Public Overrides ReadOnly Property Opcode() As eOpcodes

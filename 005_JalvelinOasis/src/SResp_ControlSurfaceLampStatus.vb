@@ -11,6 +11,15 @@ Public Class SResp_ControlSurfaceLampStatus
     Private mTimer As eTimerLamps
 
     Public Overrides Sub ParseRawData(ByRef oData() As Byte)
+        If ValidateMessage(oData) Then
+            ' Bytes 2 to 13 are channels 1 to 12, then the control room, studio and timer lamps.
+            For i As Integer = 0 To mChannels.GetUpperBound(0)
+                mChannels(i) = oData(2 + i)
+            Next
+            mControlRoom = oData(14)
+            mStudio = oData(15)
+            mTimer = oData(16)
+        End If
     End Sub
 
     Public Overrides Function ToXML(ByVal parentNode As XmlNode, ByRef theDocument As XmlDocument) As XmlNode

@@ -64,6 +64,12 @@ Public MustInherit Class StatusResponse
                     oResp = New SResp_PermissionMap
                 Case eOpcodes.SRR_ProgramOutputModality
                     oResp = New SResp_ProgramOutputModality
+                Case eOpcodes.SRR_AudioInputFaderStatus
+                    oResp = New SResp_AudioInputFaderStatus
+                Case eOpcodes.SRR_ControlRoomFaderStatus
+                    oResp = New SResp_ControlRoomFaderStatus
+                Case eOpcodes.SRR_StudioMonitorFaderStatus
+                    oResp = New SResp_StudioMonitorFaderStatus
                 Case Else
                     oResp = Nothing
             End Select
