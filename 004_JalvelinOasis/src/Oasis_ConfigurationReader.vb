@@ -25,20 +25,20 @@ Public Class Oasis_ConfigurationReader
     ''' </summary>
     Public Sub New()
         mDefaultConfigurationFilename = System.Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
-        mDefaultConfigurationFilename += "\" + cCompanyFolder
+        mDefaultConfigurationFilename += "/" + cCompanyFolder
         If Not System.IO.Directory.Exists(mDefaultConfigurationFilename) Then
             System.IO.Directory.CreateDirectory(mDefaultConfigurationFilename)
         End If
-        mDefaultConfigurationFilename += "\" + cProductFolder
+        mDefaultConfigurationFilename += "/" + cProductFolder
         If Not System.IO.Directory.Exists(mDefaultConfigurationFilename) Then
             System.IO.Directory.CreateDirectory(mDefaultConfigurationFilename)
         End If
-        mDefaultConfigurationFilename += "\" + cSimulationConfigName
+        mDefaultConfigurationFilename += "/" + cSimulationConfigName
         If Not System.IO.File.Exists(mDefaultConfigurationFilename) Then
             ' Strips the simulation file name back to the product folder before the default
             ' name is appended.
             mDefaultConfigurationFilename = System.IO.Path.GetDirectoryName(mDefaultConfigurationFilename)
-            mDefaultConfigurationFilename += "\" + cDefaultConfigName
+            mDefaultConfigurationFilename += "/" + cDefaultConfigName
         End If
     End Sub
     ''' <summary>
@@ -147,15 +147,15 @@ Public Class Oasis_ConfigurationReader
         Dim strProductFolder As String
 
         strProductFolder = System.Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData)
-        strProductFolder += "\" + cCompanyFolder
-        strProductFolder += "\" + cProductFolder
+        strProductFolder += "/" + cCompanyFolder
+        strProductFolder += "/" + cProductFolder
         Return strProductFolder
     End Function
     Private Function GetDefaultConfigurationFilename() As String
         Dim strFullConfigFilename As String
 
         strFullConfigFilename = GetProductDataFolder()
-        strFullConfigFilename += "\" + cDefaultConfigName
+        strFullConfigFilename += "/" + cDefaultConfigName
 
         Return strFullConfigFilename
 
