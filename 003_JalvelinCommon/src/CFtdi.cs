@@ -17,10 +17,10 @@ namespace Jalvelin.Common
         {
             private static Object RcvThreadLock = new Object();
             private static FTDI FtdiForCount = new FTDI();
-            private static int _killMe = 0;
-            private static List<string> _SerialNums = new List<string>();
-            private static FTDI.FT_DEVICE_INFO_NODE[] _devicelist = null;
-            private static UInt32 _devcount = 0;
+            private int _killMe = 0;
+            private List<string> _SerialNums = new List<string>();
+            private FTDI.FT_DEVICE_INFO_NODE[] _devicelist = null;
+            private UInt32 _devcount = 0;
 
             public void MonitorLoop()
             {
@@ -155,8 +155,8 @@ namespace Jalvelin.Common
             const int _rxbuflen = 2048;
             private Byte[] rxbuf = new Byte[_rxbuflen];
             private static Object RcvThreadLock = new Object();
-            private static FTDI _ftdi = null;
-            private static int _killMe = 0;
+            private FTDI _ftdi = null;
+            private int _killMe = 0;
             private CFtdi _parent;
             private bool logProtocol;
             private StreamWriter logStream;
