@@ -1059,10 +1059,9 @@ Public Class Oasis_ConfigurationReader
         '----------------------------------------------------------------------------
         ' telco control
         telcoControlMessage = New CMD_TelcoControl
-        ' GetElementsByTagName searches the whole document, and permissionReport also has a
-        ' telco child. Item(0) is whichever telco element comes first in document order. If
-        ' that is the permission entry, it has no offlineMix, so no telco message is raised.
-        groupNodeList = mDoc.GetElementsByTagName("telco")
+        ' permissionReport also has a telco child, and a saved file writes it first, so the
+        ' telco section is the telco element that holds offlineMix.
+        groupNodeList = mDoc.SelectNodes("//telco[offlineMix]")
         xmlNode = groupNodeList.Item(0)
         If Not xmlNode Is Nothing Then
 
