@@ -119,6 +119,7 @@ Public Class FirmwarePackage
 	Public Sub New(ByRef thePackage As String, Optional ByVal Updater As CFPGAUpdate = Nothing)
 		' Program starts from Idle, which flashes the main image first.
 		State = eFileSequence.Idle
+		mFiles = New SortedList(Of FirmwareFile.FileIdentifiers, FirmwareFile)
 		If File.Exists(thePackage) Then
 			mUpdater = Updater
 			mFileSpec = thePackage
@@ -166,6 +167,7 @@ Public Class FirmwarePackage
 							' folder. A FirmwareFile is created either way.
 							ch = (file2 IsNot Nothing)
 							mMain = New FirmwareFile(tmpNode.InnerText, "payload/main", FirmwareFile.FileIdentifiers.eMain, ch)
+							mFiles.Add(FirmwareFile.FileIdentifiers.eMain, mMain)
 						End If
 
 						tmpNode = Item.SelectSingleNode("channel")
@@ -173,6 +175,7 @@ Public Class FirmwarePackage
 							file2 = mPackage.Item("main/" & tmpNode.InnerText)
 							ch = (file2 IsNot Nothing)
 							mChannel = New FirmwareFile(tmpNode.InnerText, "payload/main", FirmwareFile.FileIdentifiers.eChannel, ch)
+							mFiles.Add(FirmwareFile.FileIdentifiers.eChannel, mChannel)
 						End If
 
 						tmpNode = Item.SelectSingleNode("controlRoom")
@@ -180,6 +183,7 @@ Public Class FirmwarePackage
 							file2 = mPackage.Item("main/" & tmpNode.InnerText)
 							ch = (file2 IsNot Nothing)
 							mControlRoom = New FirmwareFile(tmpNode.InnerText, "payload/main", FirmwareFile.FileIdentifiers.eControlRoom, ch)
+							mFiles.Add(FirmwareFile.FileIdentifiers.eControlRoom, mControlRoom)
 						End If
 
 						tmpNode = Item.SelectSingleNode("studio")
@@ -187,6 +191,7 @@ Public Class FirmwarePackage
 							file2 = mPackage.Item("main/" & tmpNode.InnerText)
 							ch = (file2 IsNot Nothing)
 							mStudio = New FirmwareFile(tmpNode.InnerText, "payload/main", FirmwareFile.FileIdentifiers.eStudio, ch)
+							mFiles.Add(FirmwareFile.FileIdentifiers.eStudio, mStudio)
 						End If
 
 						tmpNode = Item.SelectSingleNode("mixMinus")
@@ -194,6 +199,7 @@ Public Class FirmwarePackage
 							file2 = mPackage.Item("main/" & tmpNode.InnerText)
 							ch = (file2 IsNot Nothing)
 							mMixMinus = New FirmwareFile(tmpNode.InnerText, "payload/main", FirmwareFile.FileIdentifiers.eMixMinus, ch)
+							mFiles.Add(FirmwareFile.FileIdentifiers.eMixMinus, mMixMinus)
 						End If
 
 						tmpNode = Item.SelectSingleNode("expansion")
@@ -201,6 +207,7 @@ Public Class FirmwarePackage
 							file2 = mPackage.Item("main/" & tmpNode.InnerText)
 							ch = (file2 IsNot Nothing)
 							mExp = New FirmwareFile(tmpNode.InnerText, "payload/main", FirmwareFile.FileIdentifiers.eExpansion, ch)
+							mFiles.Add(FirmwareFile.FileIdentifiers.eExpansion, mExp)
 						End If
 
 						FileNames = mPayLoad.SelectNodes("payload/audioInput")
@@ -211,6 +218,7 @@ Public Class FirmwarePackage
 							file2 = mPackage.Item("audioInput/" & tmpNode.InnerText)
 							ch = (file2 IsNot Nothing)
 							mAudio_USB = New FirmwareFile(tmpNode.InnerText, "payload/audioInput", FirmwareFile.FileIdentifiers.eAudioUSB, ch)
+							mFiles.Add(FirmwareFile.FileIdentifiers.eAudioUSB, mAudio_USB)
 						End If
 
 						FileNames = mPayLoad.SelectNodes("payload/logicInput")
@@ -221,6 +229,7 @@ Public Class FirmwarePackage
 							file2 = mPackage.Item("logicInput/" & tmpNode.InnerText)
 							ch = (file2 IsNot Nothing)
 							mLogic = New FirmwareFile(tmpNode.InnerText, "payload/logicInput", FirmwareFile.FileIdentifiers.eLogic, ch)
+							mFiles.Add(FirmwareFile.FileIdentifiers.eLogic, mLogic)
 						End If
 
 
@@ -232,6 +241,7 @@ Public Class FirmwarePackage
 							file2 = mPackage.Item("controlSurface/" & tmpNode.InnerText)
 							ch = (file2 IsNot Nothing)
 							mControlSurface = New FirmwareFile(tmpNode.InnerText, "payload/controlSurface", FirmwareFile.FileIdentifiers.eControlSurface, ch)
+							mFiles.Add(FirmwareFile.FileIdentifiers.eControlSurface, mControlSurface)
 						End If
 
 						FileNames = mPayLoad.SelectNodes("payload/meters")
@@ -242,6 +252,7 @@ Public Class FirmwarePackage
 							file2 = mPackage.Item("meters/" & tmpNode.InnerText)
 							ch = (file2 IsNot Nothing)
 							mMeters = New FirmwareFile(tmpNode.InnerText, "payload/meters", FirmwareFile.FileIdentifiers.eMeter, ch)
+							mFiles.Add(FirmwareFile.FileIdentifiers.eMeter, mMeters)
 						End If
 
 
