@@ -343,7 +343,7 @@ Public Class FirmwarePackage
 
 	''' <summary>
 	''' Steps one board image per call. Each case moves State on before it starts the updater, so
-	''' the eFileComplete event that comes back through HandleUpdaterEvents resumes at the next
+	''' the Complete event that comes back through HandleUpdaterEvents resumes at the next
 	''' step. When a step has nothing to flash, it calls itself at once to skip ahead; the chain
 	''' ends at Stop, which starts nothing.
 	''' </summary>
@@ -357,7 +357,7 @@ Public Class FirmwarePackage
 			Dim offset As Integer
 			Dim ChipType As eChipType
 			' Inventory must be set before Program runs, because the chip type and the logic and
-			' audio steps read it. Only AMD29LV160_DUAL selects the AMD layout; any other flash
+			' audio steps read it. Only Atmel selects the AMD layout; any other flash
 			' value uses the NUMONYX offsets and segment sizes.
 			If mInventory.MainAssemblyFlash = Protocol.eMainAssemblyFlash.Atmel Then
 				ChipType = eChipType.FLASH_16MB
@@ -460,7 +460,7 @@ Public Class FirmwarePackage
 
 				Case eFileSequence.Main_MixMinus
 					State = eFileSequence.Logic
-					' Seeds the logic card loop, which walks eLogic1, eLogic2 and eLogic3 through
+					' Seeds the logic card loop, which walks Logic_1, Logic_2 and Logic_3 through
 					' mAssemblyNumber while State stays Logic.
 					mAssemblyNumber = CInt(eBoardSelect_2.Logic_1)
 					mCurrentFile = mMixMinus
@@ -545,7 +545,7 @@ Public Class FirmwarePackage
 						Case CInt(eBoardSelect_2.Audio_1)  ' mAssemblyNumber = 1
 							BoardSelect = eBoardSelect_2.Audio_1
 							' Audio slots are flashed only when they report exactly
-							' Audio_BlackFin_ByDB. Any other assembly, including Unknown, is
+							' USB. Any other assembly, including NotInstalled, is
 							' skipped.
 							If mInventory.AudioAssemblies(0) = Protocol.eAssemblies.USB Then
 								CreateAssemblyInventory = True
@@ -753,7 +753,7 @@ Public Class FirmwarePackage
 #Region "Private Properties"
 	''' <summary>
 	''' This is the only path that drives the sequence after the first call. Every updater event is
-	''' forwarded with the file that is being flashed, and only eFileComplete advances to the next
+	''' forwarded with the file that is being flashed, and only Complete advances to the next
 	''' step.
 	''' </summary>
 	Private Sub HandleUpdaterEvents(ByVal sender As Object, ByVal e As FPGAUpdateEventArgs) Handles mUpdater.FPGAUpdateEvent

@@ -350,7 +350,7 @@ Public Class Oasis
                        DoIssueOasisCommands(oRequestModality)
                        oRequestModality.InputId = Protocol.eInputIDs.Input_2
                        DoIssueOasisCommands(oRequestModality)
-                       ' HUI assemblies get one mic level request and one line level request on
+                       ' MicPre assemblies get one mic level request and one line level request on
                        ' the line input. Other assemblies get a line level request for both
                        ' inputs.
                        If mInventory(i) = Protocol.eAssemblies.MicPre Then

@@ -219,7 +219,7 @@ Public Class Oasis_ConfigurationReader
     End Function
     ''' <summary>
     ''' Returns -1 when the node is absent, and the callers test for that value. "monitor" and
-    ''' unknown text both give ControlRoomStudio.
+    ''' unknown text both give Monitor.
     ''' </summary>
     Private Function GetOutputAssignment(ByVal xmlNode As XmlNode, ByRef nodeName As String)
         Dim mode As Jalvelin.Oasis.Protocol.eMonitorOutputs
@@ -461,7 +461,7 @@ Public Class Oasis_ConfigurationReader
             permissionMApMessage.DigitalInputEnable = GetBooleanEntry(xmlSourceNode)
             xmlSourceNode = xmlNode.SelectSingleNode("vistaMax")
             ' Only the exact texts "basic" and "advanced" select a level; anything else gives
-            ' None.
+            ' Disabled.
             If xmlSourceNode.InnerText = "basic" Then
                 permissionMApMessage.VistaMax = Protocol.eVistaMaxPermissions.Basic
             ElseIf xmlSourceNode.InnerText = "advanced" Then
@@ -493,7 +493,7 @@ Public Class Oasis_ConfigurationReader
             End If
             inventoryMessage = New SResp_SystemInventoryStatus
             inventoryMessage.FrameSize = frameSize
-            ' The main assembly is always reported as Primary.
+            ' The main assembly is always reported as Atmel.
             inventoryMessage.Main = Protocol.eMainAssemblyFlash.Atmel
 
             ' groupNodeList must keep holding this inputGroup list until the channel pass
@@ -517,7 +517,7 @@ Public Class Oasis_ConfigurationReader
                     Return False
                 End If
                 Dim foundAnInput As Boolean = True     ' assume that there is a connected input
-                ' Both "notPresent" and unrecognised text end up as NotPresent.
+                ' Both "notPresent" and unrecognised text end up as NotInstalled.
                 Select Case xmlSourceNode.InnerText
                     Case "analogMicLine"
                         ag = Protocol.eAssemblies.MicPre
@@ -807,8 +807,8 @@ Public Class Oasis_ConfigurationReader
                         Else
                             localLogicSelectMessage = New CMD_AudioInputControl_LocalLogicSelect
                             localLogicSelectMessage.ChannelID = CByte(Protocol.BuildChannelIdFromChannelAndGroup(channelIndex, groupPosition))
-                            ' Only the exact text "1" selects Local1; anything else selects
-                            ' Local2.
+                            ' Only the exact text "1" selects Input_1; anything else selects
+                            ' Input_2.
                             If channelSourceNode.InnerText = "1" Then
                                 localLogicSelectMessage.LocalLogicSelect = Protocol.eLocalLogicSelect.Input_1
                             Else
@@ -1006,7 +1006,7 @@ Public Class Oasis_ConfigurationReader
                     Return False
                 Else
                     ' External inputs combine as flags. Any text other than "local" selects
-                    ' the input, so both inputs non-local give External1 + External2. If
+                    ' the input, so both inputs non-local give Input_1 + Input_2. If
                     ' inputs is absent, ExternalInputs keeps its default.
                     If xmlSourceNode.InnerText <> "local" Then
                         externalIoMessage.ExternalInputs = Protocol.eExternalInputs.Input_1
@@ -1183,7 +1183,7 @@ Public Class Oasis_ConfigurationReader
     End Function
     ''' <summary>
     ''' Builds LogicProperties as a sum of flags, starting from 0. For example, ignoreCmds and
-    ''' faderStart "true" with the rest "false" give IgnoresCommands + FaderStart. Only the
+    ''' faderStart "true" with the rest "false" give IgnoreCommands + FaderStart. Only the
     ''' exact text "true" sets a flag; any other non-empty text counts as false.
     ''' </summary>
     Private Function GetLogicProperties(ByRef xmlChannelWorkingNode As XmlNode, ByRef oLogicPropertiesMessage As CMD_AudioInputControl_LogicProperties) As Boolean

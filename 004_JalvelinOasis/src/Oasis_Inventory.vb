@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Holds which assemblies are fitted and their revision characters. The revision getters put a dash
-''' in place of any assembly marked NOT_PRESENT.
+''' in place of any assembly marked NotInstalled.
 ''' </summary>
 Public Class Oasis_Inventory
 
