@@ -30,12 +30,13 @@ Public Class ConfigurationTests
             </inputGroup>
             <inputGroup>
                 <position>2</position><groupType>analogLine</groupType>
-                <channel><number>4</number><swap>false</swap><levelAdjust><column1><level>15</level><consumer>false</consumer></column1></levelAdjust></channel>
+                <channel><number>4</number><swap>false</swap><levelAdjust><column1><level>15</level><consumer>false</consumer></column1></levelAdjust>
+                    <input><column2><source>net</source><behavior>telco1</behavior></column2></input></channel>
             </inputGroup>
             <controlRoom><monitorMode>r</monitorMode><outputA>guest</outputA><outputB>host</outputB><operatorHP>defeat</operatorHP>
                 <talkbackInt>true</talkbackInt><CueInMeter2>false</CueInMeter2></controlRoom>
             <studio><monitorMode>l</monitorMode><outputA>host</outputA><outputB>guest</outputB><remFader>true</remFader></studio>
-            <external><inputs><extInput1>network</extInput1><extInput2>local</extInput2></inputs><outputs><usbSource>pgm1</usbSource></outputs></external>
+            <external><inputs><extInput1>network</extInput1><extInput2>local</extInput2></inputs><outputs><usbSource>none</usbSource></outputs></external>
             <telco><offlineMix><autoFoldback>true</autoFoldback><OLPost>false</OLPost></offlineMix></telco>
             <programOut><modality><pgm1>mono</pgm1><pgm2>stereo</pgm2></modality><sampleRate><pgm1>48.0</pgm1><pgm2>44.1</pgm2></sampleRate></programOut>
         </device>
@@ -48,8 +49,8 @@ Public Class ConfigurationTests
         New Byte() {&H4, 3, 4, 4}, New Byte() {&H84, 2, 4}, New Byte() {&H5, 5, 4, 1, 12, 1}, New Byte() {&H85, 3, 4, 1},
         New Byte() {&H6, 4, 4, 0, 1}, New Byte() {&H86, 3, 4, 0}, New Byte() {&H6, 4, 4, 1, 3}, New Byte() {&H86, 3, 4, 1}, New Byte() {&H7, 3, 4, 1}, New Byte() {&H87, 2, 4},
         New Byte() {&H8, 4, 4, 0, 85}, New Byte() {&H88, 3, 4, 0}, New Byte() {&H2, 5, 4, 0, 1, 1}, New Byte() {&H82, 3, 4, 0},
-        New Byte() {&H1, 3, 11, 0}, New Byte() {&H81, 2, 11}, New Byte() {&H5, 5, 11, 0, 15, 0}, New Byte() {&H85, 3, 11, 0},
-        New Byte() {&H9, 3, 7, 41}, New Byte() {&H89, 1}, New Byte() {&HA, 4, 2, 6, 1}, New Byte() {&H8A, 1}, New Byte() {&HB, 3, 1, 1}, New Byte() {&H8B, 1},
+        New Byte() {&H1, 3, 11, 0}, New Byte() {&H81, 2, 11}, New Byte() {&H5, 5, 11, 0, 15, 0}, New Byte() {&H85, 3, 11, 0}, New Byte() {&H2, 5, 11, 1, 1, 1}, New Byte() {&H82, 3, 11, 1},
+        New Byte() {&H9, 3, 7, 41}, New Byte() {&H89, 1}, New Byte() {&HA, 4, 2, 6, 1}, New Byte() {&H8A, 1}, New Byte() {&HB, 3, 0, 1}, New Byte() {&H8B, 1},
         New Byte() {&HC, 2, 1}, New Byte() {&H8C, 1}, New Byte() {&H10, 3, 0, 1}, New Byte() {&H90, 1}, New Byte() {&HE, 3, 1, 0}, New Byte() {&H8E, 1}}
 
     Private Function Write(ByVal name As String, ByVal content As XElement) As String
@@ -99,6 +100,7 @@ Public Class ConfigurationTests
             Assert.Equal("analogMicLine", doc.SelectSingleNode("device/inputGroup[position=1]/groupType").InnerText)
             Assert.Equal("true", doc.SelectSingleNode("device/inputGroup[position=1]/channel[number=1]/swap").InnerText)
             Assert.Equal("defeat", doc.SelectSingleNode("device/controlRoom/operatorHP").InnerText)
+            Assert.Equal("false", doc.SelectSingleNode("device/permissionReport/telco").InnerText)
             For Each section In {"studio/remFader", "external/outputs/usbSource", "telco/offlineMix/OLPost", "programOut/sampleRate/pgm1", "permissionReport/vistaMax", "meterTimer/timer"}
                 Assert.NotNull(doc.SelectSingleNode("device/" & section))
             Next
@@ -138,7 +140,7 @@ Public Class ConfigurationTests
             Assert.True(swap.Swap)
             Dim lineLevel = Assert.IsType(Of SResp_AudioInputControl_LineLevel)(replies(6))
             Assert.Equal({4, 1, 12}, {lineLevel.ChannelId, CInt(lineLevel.InputId), lineLevel.GainTrim})
-            Dim controlRoom = Assert.IsType(Of SResp_ControlRoom_MonitorControl)(replies(14))
+            Dim controlRoom = Assert.IsType(Of SResp_ControlRoom_MonitorControl)(replies(15))
             Assert.Equal(Protocol.eHeadphonesAutoCue.Defeat, controlRoom.AutoCue)
             Assert.Equal(Protocol.eMonitorOutputs.Host, controlRoom.OutputControl_B)
             Assert.Empty(run.Console.Sent())

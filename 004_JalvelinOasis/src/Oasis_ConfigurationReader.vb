@@ -873,6 +873,7 @@ Public Class Oasis_ConfigurationReader
                         RaiseEvent ConfigurationData(Me, sourceAndBehaviorMessage)
                     End If
 
+                    sourceAndBehaviorMessage.ChannelID = CByte(Protocol.BuildChannelIdFromChannelAndGroup(channelIndex, groupPosition))
                     sourceAndBehaviorMessage.InputId = Protocol.eInputIDs.Input_2
                     channelSourceNode = channelWorkingNode.SelectSingleNode("input/column2")
                     If Not channelSourceNode Is Nothing Then

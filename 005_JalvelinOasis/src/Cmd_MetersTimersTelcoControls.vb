@@ -49,6 +49,8 @@ Public Class SResp_ExternalIO_Control
                 usbSource = "pgm2"
             Case eUSBRecordSources.Telrec
                 usbSource = "telrec"
+            Case eUSBRecordSources.NotAssigned
+                usbSource = "none"
             ' Unknown source codes are reported the same as Telrec.
             Case Else
                 usbSource = "telrec"

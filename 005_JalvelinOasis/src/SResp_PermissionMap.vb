@@ -56,10 +56,8 @@ Public Class SResp_PermissionMap : Inherits StatusResponse
            Dim aNode As System.Xml.XmlNode
            aNode = GetNode(theDocument, parentNode, "permissionReport")
 
-           ' Boolean.ToString writes "True" or "False" with a capital letter, so readers of this
-           ' XML must match that case.
-           WriteElement("telco", mTelcoEnable.ToString(), theDocument, aNode)
-           WriteElement("digitalInputs", mDigitalInputEnable.ToString(), theDocument, aNode)
+           WriteElement("telco", If(mTelcoEnable, "true", "false"), theDocument, aNode)
+           WriteElement("digitalInputs", If(mDigitalInputEnable, "true", "false"), theDocument, aNode)
 
 
            Dim strValue As String
