@@ -78,8 +78,10 @@ Public Class FirmwareTests
             ' Each page goes out as LOAD_BUFFER_1 (0x84), three address bytes and the image.
             Dim pageOf = Function(board As Integer, data As Byte()) BitConverter.ToString(boards(board).ToArray()).Contains(BitConverter.ToString(New Byte() {&H84, 0, 0, 0}.Concat(data).ToArray()))
             Assert.True(pageOf(1, Enumerable.Range(0, 16).Select(Function(b) CByte(b)).ToArray()))
-            For Each name In {"channel", "controlRoom", "studio", "mixMinus"}
-                Assert.True(pageOf(1, Image(name)))
+            ' On the Atmel layout a padded page is then programmed (0x83) at its 528-byte page
+            ' number: the images start 135168 bytes, 256 pages, apart.
+            For Each part In {("channel", 64), ("controlRoom", 68), ("studio", 72), ("mixMinus", 76)}
+                Assert.True(pageOf(1, Image(part.Item1).Concat(Enumerable.Repeat(CByte(&HFF), 528 - Image(part.Item1).Length)).Concat(New Byte() {&H83, part.Item2, 0, 0}).ToArray()))
             Next
             Assert.True(pageOf(Protocol.eDeviceSelect_2.LogicFPGA_1 << 8, Image("logic")))
             Assert.True(pageOf(Protocol.eDeviceSelect_2.AudioFPGA_1 << 8, Image("usb")))

@@ -109,8 +109,8 @@ Public Class InventoryTests
         Assert.Equal("-"c, inventory.ControlPanelFirmware)
         Assert.Equal("E"c, inventory.MeterFirmware)
         ' A two-group frame has no third group, whatever the reply says.
-        Assert.Equal("F,-,-,", inventory.AudioFirmware)
-        Assert.Equal("I,J,-,", inventory.LogicFirmware)
+        Assert.Equal("F,-,-", inventory.AudioFirmware)
+        Assert.Equal("I,J,-", inventory.LogicFirmware)
         Assert.Equal(Protocol.eAssemblies.NotInstalled, inventory(2))
 
         inventory.Update(New SResp_SystemInventoryStatus With {.FrameSize = Protocol.eFrameSize.ThreeGroups, .AudioAssy_3 = Protocol.eAssemblies.USB, .LogicAssy_3 = Protocol.eAssemblies.Analog})

@@ -49,7 +49,7 @@ Public Class FirmwarePackage
 		Main_Channel = 2162688
 		Main_ControlRoom = 2297856
 		Main_Studio = 2433024
-		Main_MixMinus = 41091072
+		Main_MixMinus = 2568192
 		Main_Spare = 2703360
 	End Enum
 
@@ -469,8 +469,8 @@ Public Class FirmwarePackage
 						offset = CInt(eMainFilesStartOffsetsNumonyx.Main_MixMinus)
 						mUpdater.SegmentSize = eNumonyxSegmentSizes.Main_MixMinus
 					Else
-						offset = CInt(eMainFilesStartOffsetsNumonyx.Main_MixMinus)
-
+						offset = CInt(eMainFilesStartOffsets.Main_MixMinus)
+						mUpdater.SegmentSize = 0
 					End If
 					If Not FirmwareStream Is Nothing Then
 						If FirmwareStream.Length > 0 Then

@@ -162,7 +162,7 @@ Public Class Oasis_Inventory
                 LogicFirmware = LogicFirmware & mLogicFirmware(1) & ","
             End If
             If Me.mLogicAssemblies(2) = Protocol.eAssemblies.NotInstalled Then
-                LogicFirmware = LogicFirmware & "-,"
+                LogicFirmware = LogicFirmware & "-"
             Else
                 LogicFirmware = LogicFirmware & mLogicFirmware(2)
             End If
@@ -181,7 +181,7 @@ Public Class Oasis_Inventory
                 AudioFirmware = AudioFirmware & mAudioFirmware(1) & ","
             End If
             If Me.mAudioAssemblies(2) = Protocol.eAssemblies.NotInstalled Then
-                AudioFirmware = AudioFirmware & "-,"
+                AudioFirmware = AudioFirmware & "-"
             Else
                 AudioFirmware = AudioFirmware & mAudioFirmware(2)
             End If
