@@ -73,7 +73,7 @@ Public Class ProtocolTests
     End Sub
 
     <Fact>
-    Public Sub LampFaderAndLinkRepliesDecode()
+    Public Sub LampFaderLinkAndMeterRepliesDecode()
         Dim lamps = CType(StatusResponse.GetResponseObjectFromOpcode(New Byte() {&HA5, 18, 0, 1, 2, 3, 4, 5, 6, 0, 1, 2, 3, 4, 5, 3, 4, 0, &H7E}), SResp_ControlSurfaceLampStatus)
         Assert.Equal(Protocol.eChannelLamps.Program_1, lamps(1))
         Assert.Equal(Protocol.eChannelLamps.ABSelect, lamps(7))
@@ -91,6 +91,12 @@ Public Class ProtocolTests
         doc.LoadXml("<device/>")
         StatusResponse.GetResponseObjectFromOpcode(New Byte() {&HA1, 6, 1, 2, 3, 0, &H7E}).ToXML(doc.DocumentElement, doc)
         Assert.Equal("0.1.2.3", doc.SelectSingleNode("device/information/vistaMaxLink").InnerText)
+
+        ' Bit 1 of the meter byte is no peak hold; bit 0, average only, is clear.
+        Dim meter = CType(StatusResponse.GetResponseObjectFromOpcode(New Byte() {&H8D, 5, 2, 0, 0, &H7E}), SResp_MeterAndTimerControl)
+        Assert.Equal(Protocol.eMeterControl.NoPeakHold, meter.MeterControl)
+        meter.ToXML(doc.DocumentElement, doc)
+        Assert.Equal({"false", "true"}, {doc.SelectSingleNode("device/meterTimer/meter/averageOnly").InnerText, doc.SelectSingleNode("device/meterTimer/meter/noPeakHold").InnerText})
     End Sub
 
     <Fact>

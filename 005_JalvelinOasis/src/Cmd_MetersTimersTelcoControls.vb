@@ -155,8 +155,8 @@ Public Class SResp_MeterAndTimerControl
 
     Public Overrides Sub ParseRawData(ByRef oData() As Byte)
         If ValidateMessage(oData) Then
-            mMeterControl = If((oData(2) And 1) = 0, 0, 0)
-            mMeterControl = mMeterControl + If((oData(2) And 2) = 0, 0, 1)
+            mMeterControl = If((oData(2) And 1) = 0, 0, 1)
+            mMeterControl = mMeterControl + If((oData(2) And 2) = 0, 0, 2)
             ' Shifts bind tighter than And, so the mask is 3 << 2 = 12, which is bits 2-3. For
             ' 0x2C this gives (0x2C And 12) >> 2 = 3.
             mPeak = (oData(2) And 3 << 2) >> 2
@@ -179,8 +179,7 @@ Public Class SResp_MeterAndTimerControl
         If meterNode Is Nothing Then
             meterNode = WriteElement("meter", "", theDocument, meterTimerNode)
         End If
-        ' Unlike the other flags, "true" here means the AverageOnly bit is clear.
-        WriteElement("averageOnly", If((mMeterControl And eMeterControl.AverageOnly) = 0, "true", "false"), theDocument, meterNode)
+        WriteElement("averageOnly", If((mMeterControl And eMeterControl.AverageOnly) = eMeterControl.AverageOnly, "true", "false"), theDocument, meterNode)
         WriteElement("noPeakHold", If((mMeterControl And eMeterControl.NoPeakHold) = eMeterControl.NoPeakHold, "true", "false"), theDocument, meterNode)
         WriteElement("peakLevel", mPeak.ToString, theDocument, meterNode)
         Dim auxMeter As String

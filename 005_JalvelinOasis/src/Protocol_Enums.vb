@@ -236,8 +236,8 @@ Partial Public MustInherit Class Protocol
 
 
     Public Enum eMeterControl As Integer
-        AverageOnly = 0
-        NoPeakHold = 1
+        AverageOnly = 1
+        NoPeakHold = 2
     End Enum
 
     Public Enum eTimerControls As Integer

@@ -64,7 +64,7 @@ Public Class SResp_AudioInputControl_MuteLocation
             ' Any value outside the four named members is written as the Case Else text rather
             ' than rejected.
             Case Else
-                strName = "controlroom"
+                strName = "controlRoom"
         End Select
         Return WriteElement("mute", strName, theDocument, theNode)
     End Function
