@@ -92,6 +92,14 @@ Public Class FirmwareTests
             run.Console.Clear()
             Assert.Equal(eFPGAErrors.NO_ERR, updater.Reset())
             Assert.Equal({New Byte() {&H46, 3, &H19, 0}}, run.Console.Sent())
+
+            ' With erasing on, a 16 Mbit flash erases (0x50) from the block of the offset: block 2
+            ' of eight 528-byte pages.
+            boards.Clear()
+            updater.SegmentSize = 1
+            updater.StartUpdate(eBoardSelect_1.MainSPI, 0, eChipType.FLASH_16MB, New MemoryStream(Image("main")), 2 * 8 * 528)
+            OasisRun.WaitFor(Function() progress.Where(Function(p) p.Contains(" Complete ")).Count() = 10)
+            Assert.Contains("50-00-40-00", BitConverter.ToString(boards(1).ToArray()))
         End Using
 
         File.WriteAllText(mPackage, "not a zip")

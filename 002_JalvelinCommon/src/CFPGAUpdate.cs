@@ -350,7 +350,8 @@ namespace Jalvelin.Common
                 }
                 else
                 {
-                    sectorcount = 0;
+                    // eraseBlock addresses blocks of 8 pages
+                    sectorcount = startingByteOffset / (PAGESIZE * 8);
                 }
 
                 int pagecount = startingByteOffset/PAGESIZE;
@@ -375,6 +376,7 @@ namespace Jalvelin.Common
                         CFPGAUpdate.MyFPGAUpdateEvent(null,new FPGAUpdateEventArgs(eFPGAUpdateEventID.Error, 1, e.Message));
 
                     }
+                    inputStream.Close();
                     return;
                 }
                 while (_killMe != 1)
@@ -478,7 +480,7 @@ namespace Jalvelin.Common
                             break;
                         case EFPGAUpdateStates.eFPGAProgram:
                             MemSet(buffer, 0xff, buffer.GetLength(0));
-                            readbytes = inputStream.Read(buffer, 0, PAGESIZE);
+                            readbytes = inputStream.ReadAtLeast(buffer, PAGESIZE, false);
                             totalread += readbytes;
 
                             lock (syncLock)
@@ -495,7 +497,8 @@ namespace Jalvelin.Common
                                 }
                             }
 
-                            ProgramBuffer(buffer, pagecount++);
+                            if (readbytes > 0)
+                                ProgramBuffer(buffer, pagecount++);
                             bRequestStatus = true;
                             doIt = false;
                             notReadyCount = 0;
