@@ -1,5 +1,6 @@
 Imports System.IO
 Imports FTD2XX_NET
+Imports Jalvelin.Common
 Imports Jalvelin.Oasis
 Imports Xunit
 
@@ -69,15 +70,35 @@ Public Class OasisTests
             Assert.Contains("Recv -> a3 0d 01 00 01 01 01 01 02 00 00 00 00 7e ", lines)
             Assert.Equal("Recv -> a7 0c 00 00 00 00 00 00 00 00 00 00 7e ", lines.Last())
             Assert.Equal(1 + 2 * 107, lines.Length)
+
+            ' Two connections log into the one file, and closing the first leaves the second
+            ' receiving.
+            FTDI.Attach("B1ONE", "one", Function(b) Nothing)
+            FTDI.Attach("B1TWO", "two", AddressOf New TestConsole().Answer)
+            Dim replies As New Concurrent.ConcurrentQueue(Of Byte())
+            Dim one As New CFtdi("B1ONE", True), two As New CFtdi("B1TWO", True)
+            AddHandler two.ProtocolEvent, Sub(sender, e) replies.Enqueue(e.MsgBuffer)
+            one.SendProtocolMessage(New Byte() {&HA8, 1})
+            one.Close()
+            For Each count In {1, 2}
+                two.SendProtocolMessage(New Byte() {&HA8, 1})
+                OasisRun.WaitFor(Function() replies.Count = count)
+            Next
+            two.Close()
+            Assert.Equal({"Protocol Log for B1ONE", "Protocol Log for B1TWO", "Send -> a8 01 ", "Send -> a8 01 "}, File.ReadAllLines(logFile).Take(4))
         Finally
+            FTDI.Detach("B1ONE")
+            FTDI.Detach("B1TWO")
             File.Delete(logFile)
         End Try
     End Sub
 
     <Fact>
     Public Sub RecoversFromBytesThatDoNotFrame()
-        Using run As New OasisRun(attach:=False)
-            FTDI.Attach(OasisRun.Serial, "console", Function(b) If(b(0) = &HA6, New Byte() {&H55, 3, 1, 2, 9}, run.Console.Answer(b)))
+        ' The port is reopened while the bytes after the bad ones, a reply, are still being read
+        ' and logged.
+        Using run As New OasisRun(logProtocol:=True, attach:=False)
+            FTDI.Attach(OasisRun.Serial, "console", Function(b) If(b(0) = &HA6, New Byte() {&H55, 3, 1, 2, &H7E}.Concat(run.Console.Answer(b)).ToArray(), run.Console.Answer(b)))
             run.WaitForState()
             Dim before = run.Oasis.Device
             run.Oasis.ExecuteOasisCommand(New SReq_LoopbackStatus)
@@ -91,6 +112,7 @@ Public Class OasisTests
             OasisRun.WaitFor(Function() run.Responses().Count = 12, 5000)
             Assert.All(run.Responses(), Sub(r) Assert.IsType(Of SResp_PermissionMap)(r))
         End Using
+        File.Delete(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Jalvelin/Oasis/ProtocolLog.txt"))
     End Sub
 
 End Class

@@ -61,7 +61,7 @@ namespace Jalvelin.Common
 						FtdiForCount.GetDeviceList(_devicelist);
 
                         // compare device list to serial number list
-                        for (int i = 0; i < _SerialNums.Count(); i++)
+                        for (int i = _SerialNums.Count() - 1; i >= 0; i--)
                         {
                             bool found = false;
 
@@ -147,14 +147,14 @@ namespace Jalvelin.Common
                 return 0;
             }
         }
-        static Thread recvthread = null;
-        static ReceiveThreadCls recvthreadcls = null;
+        Thread recvthread = null;
+        ReceiveThreadCls recvthreadcls = null;
 
         private class ReceiveThreadCls
         {
             const int _rxbuflen = 2048;
             private Byte[] rxbuf = new Byte[_rxbuflen];
-            private static Object RcvThreadLock = new Object();
+            private Object RcvThreadLock = new Object();
             private FTDI _ftdi = null;
             private int _killMe = 0;
             private CFtdi _parent;
@@ -259,8 +259,14 @@ namespace Jalvelin.Common
                                 sb.AppendFormat("{0:x2}", msg[i]);
                                 sb.Append(" ");
                             }
-                            logStream.WriteLine(sb);
-                            logStream.Flush();
+                            lock (LogLock)
+                            {
+                                if (_parent.LogStream != null)
+                                {
+                                    logStream.WriteLine(sb);
+                                    logStream.Flush();
+                                }
+                            }
 
                         }
 
@@ -302,7 +308,7 @@ namespace Jalvelin.Common
 
             public void ReceiveLoop()
             {
-                EventWaitHandle h = new EventWaitHandle(false, EventResetMode.AutoReset);
+                using EventWaitHandle h = new EventWaitHandle(false, EventResetMode.AutoReset);
 
                 UInt32 RxBytes = 0;
                 UInt32 BytesRead = 0;
@@ -376,6 +382,9 @@ namespace Jalvelin.Common
         bool _LogProtocol;
         string LogFile = "";
         StreamWriter LogStream;
+        static Object LogLock = new Object();
+        static StreamWriter SharedLogStream;
+        static int LogUsers;
 
         public bool IsOpen { get { return _ftdi.IsOpen; } }
 
@@ -397,9 +406,15 @@ namespace Jalvelin.Common
             if (LogProtocol)
 			{
 				LogFile = System.Environment.GetFolderPath(System.Environment.SpecialFolder.CommonApplicationData) + @"/Jalvelin/Oasis/ProtocolLog.txt";
-				LogStream = new StreamWriter(LogFile);
-				LogStream.WriteLine("Protocol Log for " + SerialNumber);
-				LogStream.Flush();
+				lock (LogLock)
+				{
+					if (LogUsers == 0)
+						SharedLogStream = new StreamWriter(LogFile);
+					LogUsers++;
+					LogStream = SharedLogStream;
+					LogStream.WriteLine("Protocol Log for " + SerialNumber);
+					LogStream.Flush();
+				}
 			}
             
             _ftdi = new FTDI();
@@ -433,8 +448,12 @@ namespace Jalvelin.Common
         {
             if (_LogProtocol && LogStream != null)
             {
-                LogStream.Close();
-                LogStream = null;
+                lock (LogLock)
+                {
+                    if (--LogUsers == 0)
+                        LogStream.Close();
+                    LogStream = null;
+                }
             }
 
 		    if(_ftdi.IsOpen)
@@ -481,8 +500,14 @@ namespace Jalvelin.Common
                     sb.AppendFormat("{0:x2}", buffer[i]);
                     sb.Append(" ");
                 }
-                LogStream.WriteLine(sb);
-                LogStream.Flush();
+                lock (LogLock)
+                {
+                    if (LogStream != null)
+                    {
+                        LogStream.WriteLine(sb);
+                        LogStream.Flush();
+                    }
+                }
 
             }
 
