@@ -78,6 +78,15 @@ Public Class ConfigurationTests
             Assert.Equal(Sent.Take(10), run.Console.Sent())
             Assert.Equal({"Mute entry missing for column 1 on channel 1"}, run.Errors)
             Assert.Equal(Oasis.ConfigOperationType.eFailed, run.Operations.Last())
+
+            ' So does an entry that can't be read, here a missing group count.
+            Dim unreadable As XElement = Configuration()
+            unreadable.<information>.<inGroupQty>.Remove()
+            run.Console.Clear()
+            run.Oasis.ExecuteOasisConfig(Write("unreadable.xml", unreadable))
+            Assert.Empty(run.Console.Sent())
+            Assert.StartsWith("Input group or channel entry not readable", run.Errors.Last())
+            Assert.Equal(Oasis.ConfigOperationType.eFailed, run.Operations.Last())
         End Using
     End Sub
 
@@ -124,6 +133,7 @@ Public Class ConfigurationTests
         simulation.AddFirst(<permissionReport><telco>true</telco><digitalInputs>false</digitalInputs><vistaMax>basic</vistaMax></permissionReport>)
         Write("Oasis_Simulation.xml", simulation)
         Using run As New OasisRun(attach:=False)
+            run.Oasis.SimulationActive = False
             run.Oasis.SimulationActive = True
             Dim replies = run.Responses()
             Dim permissions = Assert.IsType(Of SResp_PermissionMap)(replies(0))

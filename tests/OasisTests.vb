@@ -44,7 +44,10 @@ Public Class OasisTests
 
     <Fact>
     Public Sub CommandIsFollowedByItsReadBackAndTheReplyIsReported()
-        Using run As New OasisRun()
+        Using run As New OasisRun(attach:=False)
+            ' Without a console, nothing is sent.
+            run.Oasis.ExecuteOasisCommand(New SReq_PermissionMap)
+            FTDI.Attach(OasisRun.Serial, "console", AddressOf run.Console.Answer)
             run.WaitForState()
             run.Console.Clear()
             run.ClearResponses()

@@ -56,9 +56,10 @@ Public Class Oasis
 		' Stop the timer first so that one burst runs the file once. The timer's AutoReset
 		' would otherwise fire again every 500 ms.
 		mAutoExecHoldoff.Enabled = False
+		Dim Started As Boolean = False
 		Try
 			' The first line of the file names the config to run. An empty line or a missing
-			' file does nothing, and any read error is ignored.
+			' file does nothing, and any error reading the file is ignored.
 			Dim AutoExecFile As IO.TextReader = New IO.StreamReader(mAutoExecFileWatcher.Path & "/" & cAutoExecFile)
 			Dim AutoExecConfigFile As String = AutoExecFile.ReadLine
 			AutoExecFile.Close()
@@ -67,11 +68,16 @@ Public Class Oasis
                        ' eStarted is raised only for auto-exec runs. ExecuteOasisConfig then
                        ' raises eExec or eFailed.
                        RaiseEvent OasisConfigFileOperationStatus(Me, ConfigOperationType.eStarted)
+                       Started = True
 					ExecuteOasisConfig(AutoExecConfigFile)
 				End If
 			End If
 		Catch ex As Exception
-
+			' A run that fails once started is reported as failed.
+			If Started Then
+				RaiseEvent OasisError(Me, "Auto Execute Error", ex.Message)
+				RaiseEvent OasisConfigFileOperationStatus(Me, ConfigOperationType.eFailed)
+			End If
 		End Try
 	End Sub
        Private Sub HandleConnectionHoldoff(ByVal sender As System.Object, ByVal e As System.Timers.ElapsedEventArgs) Handles mConnectionHoldOff.Elapsed
@@ -186,6 +192,10 @@ Public Class Oasis
        Public Sub Close()
            RemoveHandler CFtdi.FtdiEvent, AddressOf HandleFTDIEvents
            CFtdi.StopMonitor()
+           ' Init sets up a new watcher, so this one is released.
+           If mAutoExecFileWatcher IsNot Nothing Then mAutoExecFileWatcher.Dispose()
+           If mAutoExecHoldoff IsNot Nothing Then mAutoExecHoldoff.Enabled = False
+           If mConnectionHoldOff IsNot Nothing Then mConnectionHoldOff.Enabled = False
            If mOasis_Hardware IsNot Nothing Then
                ' The updater is aborted only while a console is attached.
                If mOasis_Updater IsNot Nothing Then
@@ -430,6 +440,7 @@ Public Class Oasis
 	Private Sub SendMessageToOasis(ByRef oMessage As CommandsAndRequests)
 		Dim rawBytes() As Byte = Nothing
 		oMessage.GetRawMessage(rawBytes)
-		mOasis_Hardware.SendProtocolMessage(rawBytes)
+		' Without a console attached, nothing is sent.
+		If mOasis_Hardware IsNot Nothing Then mOasis_Hardware.SendProtocolMessage(rawBytes)
 	End Sub
 End Class

@@ -186,7 +186,7 @@ Public Class Oasis_ConfigurationReader
 
     End Sub
     Private Sub DisableFileMonitoring()
-        mFileWatcher.EnableRaisingEvents = False
+        If mFileWatcher IsNot Nothing Then mFileWatcher.EnableRaisingEvents = False
     End Sub
     ''' <summary>
     ''' Returns -1 when monitorMode is absent, and the callers test for that value. Unknown text
@@ -452,6 +452,10 @@ Public Class Oasis_ConfigurationReader
         If SimulationMode Then
             groupNodeList = mDoc.GetElementsByTagName("permissionReport")
             xmlNode = groupNodeList.Item(0)
+            If xmlNode Is Nothing OrElse xmlNode.SelectSingleNode("vistaMax") Is Nothing Then
+                ReportConfigurationFileError("permissionReport vistaMax entry missing")
+                Return False
+            End If
 
             Dim permissionMApMessage As New SResp_PermissionMap
 
@@ -472,11 +476,10 @@ Public Class Oasis_ConfigurationReader
             RaiseEvent ConfigurationData(Me, permissionMApMessage)
 
         End If
-        ' An exception anywhere in the group and channel passes jumps to the empty Catch
-        ' below. Examples are non-numeric text, a value too large for its type, or a missing
-        ' node being read. Processing then stops for the remaining groups and channels without
-        ' raising an error event. The monitor sections below still run, and messages already
-        ' raised for earlier channels stay raised.
+        ' An exception anywhere in the group and channel passes jumps to the Catch below.
+        ' Examples are non-numeric text, a value too large for its type, or a missing node
+        ' being read. It is reported and processing stops there, while messages already raised
+        ' for earlier channels stay raised.
         Try
             groupNodeList = mDoc.GetElementsByTagName("information")
             xmlNode = groupNodeList.Item(0)
@@ -900,6 +903,8 @@ Public Class Oasis_ConfigurationReader
             Next
 
         Catch ex As Exception
+            ReportConfigurationFileError("Input group or channel entry not readable" + vbCrLf + ex.Message)
+            Return False
         End Try
 
         '***************************************************************
