@@ -66,6 +66,8 @@ Public Class OasisTests
         Try
             Using run As New OasisRun(logProtocol:=True)
                 run.WaitForState()
+                ' A reply is reported before it is logged.
+                OasisRun.WaitFor(Function() File.ReadAllText(logFile).Contains("Recv -> a7 "))
             End Using
             Dim lines = File.ReadAllLines(logFile)
             Assert.Equal("Protocol Log for " & OasisRun.Serial, lines(0))
