@@ -6,9 +6,6 @@ Imports System.Xml
 Imports System.Xml.XPath
 Imports Ionic.Zip
 Imports Ionic.Zlib
-Imports Oasis_ProtocolMessages
-Imports CIntelHex
-Imports CFtdi
 Imports Jalvelin.Common
 
 ''' <summary>
@@ -353,7 +350,6 @@ Public Class FirmwarePackage
 			Dim CreateAssemblyInventory As Boolean = False
 			Dim BoardSelect As eBoardSelect_2
 			Dim NextBoardSelectValue As eBoardSelect_2
-			Dim files As ICollection
 			Dim offset As Integer
 			Dim ChipType As eChipType
 			' Inventory must be set before Program runs, because the chip type and the logic and
