@@ -15,7 +15,7 @@ namespace Jalvelin.Common
    {
         private class MonitorThreadCls
         {
-            private static Object RcvThreadLock = new Object();
+            private static Object MonitorLock = new Object();
             private static FTDI FtdiForCount = new FTDI();
             private int _killMe = 0;
             private List<string> _SerialNums = new List<string>();
@@ -32,7 +32,7 @@ namespace Jalvelin.Common
                         return;
                     }
                     // Critical section
-                    lock(RcvThreadLock)
+                    lock(MonitorLock)
                     {
  						FtdiForCount.GetNumberOfDevices(ref devcount);
                     }
@@ -97,7 +97,7 @@ namespace Jalvelin.Common
                 get
                 {
                     UInt32 Cnt;
-                    lock(RcvThreadLock)
+                    lock(MonitorLock)
                     {
                         Cnt = _devcount;
                     }

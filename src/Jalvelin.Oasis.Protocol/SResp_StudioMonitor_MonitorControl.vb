@@ -5,7 +5,7 @@ Public Class SResp_StudioMonitor_MonitorControl
     Inherits SResp_MonitorControl
 
 #Region " Class Member Declarations "
-    Private mEnableRemotefader As Boolean
+    Private mEnableRemoteFader As Boolean
 #End Region ' Class Member Declarations
 
 #Region " Class Constants "
@@ -25,10 +25,10 @@ Public Class SResp_StudioMonitor_MonitorControl
     End Property
     Public Property EnableRemoteFader() As Boolean
         Get
-            Return mEnableRemotefader
+            Return mEnableRemoteFader
         End Get
         Set(ByVal Value As Boolean)
-            mEnableRemotefader = Value
+            mEnableRemoteFader = Value
         End Set
     End Property
 #End Region ' Class Properties
@@ -38,7 +38,7 @@ Public Class SResp_StudioMonitor_MonitorControl
         If ValidateMessage(oData) Then
             MyBase.ParseRawData(oData)
             ' Any nonzero byte reads as enabled.
-            mEnableRemotefader = CType(oData(4), Boolean)
+            mEnableRemoteFader = CType(oData(4), Boolean)
         End If
     End Sub
 #End Region  'Class Methods
@@ -55,7 +55,7 @@ Public Class SResp_StudioMonitor_MonitorControl
             theNode = WriteElement("studio", "", theDocument, parentNode)
         End If
         MyBase.ToXML(theNode, theDocument)
-        Return WriteElement("remFader", If(mEnableRemotefader = True, "true", "false"), theDocument, theNode)
+        Return WriteElement("remFader", If(mEnableRemoteFader = True, "true", "false"), theDocument, theNode)
 
     End Function
 #End Region

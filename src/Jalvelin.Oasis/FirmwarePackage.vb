@@ -138,7 +138,7 @@ Public Class FirmwarePackage
 				' There should be one, and only one payload xml file in each package
 				' get the payload Xml file and parse it
 				For Each file As ZipEntry In files
-					Dim ch As Boolean = False
+					Dim present As Boolean = False
 					If file.FileName = "Firmware Payload.xml" Then
 						' found a package installer
 						Dim ms As New MemoryStream()
@@ -154,56 +154,56 @@ Public Class FirmwarePackage
 						Dim Item As XmlNode = FileNames(0)
 						Dim tmpNode As XmlNode = Item.SelectSingleNode("main")
 
-						Dim file2 As ZipEntry
+						Dim imageEntry As ZipEntry
 
 						' each define the filenames, and if the file is present in the package
 						' and create a new FirmwareFile
 						If Not tmpNode Is Nothing Then
-							file2 = mPackage.Item("main/" & tmpNode.InnerText)
-							' ch records whether the named image really exists in the package
+							imageEntry = mPackage.Item("main/" & tmpNode.InnerText)
+							' present records whether the named image really exists in the package
 							' folder. A FirmwareFile is created either way.
-							ch = (file2 IsNot Nothing)
-							mMain = New FirmwareFile(tmpNode.InnerText, "payload/main", FirmwareFile.FileIdentifiers.eMain, ch)
+							present = (imageEntry IsNot Nothing)
+							mMain = New FirmwareFile(tmpNode.InnerText, "payload/main", FirmwareFile.FileIdentifiers.eMain, present)
 							mFiles.Add(FirmwareFile.FileIdentifiers.eMain, mMain)
 						End If
 
 						tmpNode = Item.SelectSingleNode("channel")
 						If Not tmpNode Is Nothing Then
-							file2 = mPackage.Item("main/" & tmpNode.InnerText)
-							ch = (file2 IsNot Nothing)
-							mChannel = New FirmwareFile(tmpNode.InnerText, "payload/main", FirmwareFile.FileIdentifiers.eChannel, ch)
+							imageEntry = mPackage.Item("main/" & tmpNode.InnerText)
+							present = (imageEntry IsNot Nothing)
+							mChannel = New FirmwareFile(tmpNode.InnerText, "payload/main", FirmwareFile.FileIdentifiers.eChannel, present)
 							mFiles.Add(FirmwareFile.FileIdentifiers.eChannel, mChannel)
 						End If
 
 						tmpNode = Item.SelectSingleNode("controlRoom")
 						If Not tmpNode Is Nothing Then
-							file2 = mPackage.Item("main/" & tmpNode.InnerText)
-							ch = (file2 IsNot Nothing)
-							mControlRoom = New FirmwareFile(tmpNode.InnerText, "payload/main", FirmwareFile.FileIdentifiers.eControlRoom, ch)
+							imageEntry = mPackage.Item("main/" & tmpNode.InnerText)
+							present = (imageEntry IsNot Nothing)
+							mControlRoom = New FirmwareFile(tmpNode.InnerText, "payload/main", FirmwareFile.FileIdentifiers.eControlRoom, present)
 							mFiles.Add(FirmwareFile.FileIdentifiers.eControlRoom, mControlRoom)
 						End If
 
 						tmpNode = Item.SelectSingleNode("studio")
 						If Not tmpNode Is Nothing Then
-							file2 = mPackage.Item("main/" & tmpNode.InnerText)
-							ch = (file2 IsNot Nothing)
-							mStudio = New FirmwareFile(tmpNode.InnerText, "payload/main", FirmwareFile.FileIdentifiers.eStudio, ch)
+							imageEntry = mPackage.Item("main/" & tmpNode.InnerText)
+							present = (imageEntry IsNot Nothing)
+							mStudio = New FirmwareFile(tmpNode.InnerText, "payload/main", FirmwareFile.FileIdentifiers.eStudio, present)
 							mFiles.Add(FirmwareFile.FileIdentifiers.eStudio, mStudio)
 						End If
 
 						tmpNode = Item.SelectSingleNode("mixMinus")
 						If Not tmpNode Is Nothing Then
-							file2 = mPackage.Item("main/" & tmpNode.InnerText)
-							ch = (file2 IsNot Nothing)
-							mMixMinus = New FirmwareFile(tmpNode.InnerText, "payload/main", FirmwareFile.FileIdentifiers.eMixMinus, ch)
+							imageEntry = mPackage.Item("main/" & tmpNode.InnerText)
+							present = (imageEntry IsNot Nothing)
+							mMixMinus = New FirmwareFile(tmpNode.InnerText, "payload/main", FirmwareFile.FileIdentifiers.eMixMinus, present)
 							mFiles.Add(FirmwareFile.FileIdentifiers.eMixMinus, mMixMinus)
 						End If
 
 						tmpNode = Item.SelectSingleNode("expansion")
 						If Not tmpNode Is Nothing Then
-							file2 = mPackage.Item("main/" & tmpNode.InnerText)
-							ch = (file2 IsNot Nothing)
-							mExp = New FirmwareFile(tmpNode.InnerText, "payload/main", FirmwareFile.FileIdentifiers.eExpansion, ch)
+							imageEntry = mPackage.Item("main/" & tmpNode.InnerText)
+							present = (imageEntry IsNot Nothing)
+							mExp = New FirmwareFile(tmpNode.InnerText, "payload/main", FirmwareFile.FileIdentifiers.eExpansion, present)
 							mFiles.Add(FirmwareFile.FileIdentifiers.eExpansion, mExp)
 						End If
 
@@ -212,9 +212,9 @@ Public Class FirmwarePackage
 
 						tmpNode = Item.SelectSingleNode("usb")
 						If Not tmpNode Is Nothing Then
-							file2 = mPackage.Item("audioInput/" & tmpNode.InnerText)
-							ch = (file2 IsNot Nothing)
-							mAudio_USB = New FirmwareFile(tmpNode.InnerText, "payload/audioInput", FirmwareFile.FileIdentifiers.eAudioUSB, ch)
+							imageEntry = mPackage.Item("audioInput/" & tmpNode.InnerText)
+							present = (imageEntry IsNot Nothing)
+							mAudio_USB = New FirmwareFile(tmpNode.InnerText, "payload/audioInput", FirmwareFile.FileIdentifiers.eAudioUSB, present)
 							mFiles.Add(FirmwareFile.FileIdentifiers.eAudioUSB, mAudio_USB)
 						End If
 
@@ -223,9 +223,9 @@ Public Class FirmwarePackage
 
 						tmpNode = Item.SelectSingleNode("logic")
 						If Not tmpNode Is Nothing Then
-							file2 = mPackage.Item("logicInput/" & tmpNode.InnerText)
-							ch = (file2 IsNot Nothing)
-							mLogic = New FirmwareFile(tmpNode.InnerText, "payload/logicInput", FirmwareFile.FileIdentifiers.eLogic, ch)
+							imageEntry = mPackage.Item("logicInput/" & tmpNode.InnerText)
+							present = (imageEntry IsNot Nothing)
+							mLogic = New FirmwareFile(tmpNode.InnerText, "payload/logicInput", FirmwareFile.FileIdentifiers.eLogic, present)
 							mFiles.Add(FirmwareFile.FileIdentifiers.eLogic, mLogic)
 						End If
 
@@ -235,9 +235,9 @@ Public Class FirmwarePackage
 
 						tmpNode = Item.SelectSingleNode("control")
 						If Not tmpNode Is Nothing Then
-							file2 = mPackage.Item("controlSurface/" & tmpNode.InnerText)
-							ch = (file2 IsNot Nothing)
-							mControlSurface = New FirmwareFile(tmpNode.InnerText, "payload/controlSurface", FirmwareFile.FileIdentifiers.eControlSurface, ch)
+							imageEntry = mPackage.Item("controlSurface/" & tmpNode.InnerText)
+							present = (imageEntry IsNot Nothing)
+							mControlSurface = New FirmwareFile(tmpNode.InnerText, "payload/controlSurface", FirmwareFile.FileIdentifiers.eControlSurface, present)
 							mFiles.Add(FirmwareFile.FileIdentifiers.eControlSurface, mControlSurface)
 						End If
 
@@ -246,9 +246,9 @@ Public Class FirmwarePackage
 
 						tmpNode = Item.SelectSingleNode("meter")
 						If Not tmpNode Is Nothing Then
-							file2 = mPackage.Item("meters/" & tmpNode.InnerText)
-							ch = (file2 IsNot Nothing)
-							mMeters = New FirmwareFile(tmpNode.InnerText, "payload/meters", FirmwareFile.FileIdentifiers.eMeter, ch)
+							imageEntry = mPackage.Item("meters/" & tmpNode.InnerText)
+							present = (imageEntry IsNot Nothing)
+							mMeters = New FirmwareFile(tmpNode.InnerText, "payload/meters", FirmwareFile.FileIdentifiers.eMeter, present)
 							mFiles.Add(FirmwareFile.FileIdentifiers.eMeter, mMeters)
 						End If
 

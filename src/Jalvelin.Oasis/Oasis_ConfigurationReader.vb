@@ -422,7 +422,7 @@ Public Class Oasis_ConfigurationReader
         Dim frameSize As Jalvelin.Oasis.Protocol.eFrameSize
         Dim inventoryMessage As SResp_SystemInventoryStatus
         Dim groupPosition As Integer
-        Dim ag As Protocol.eAssemblies
+        Dim assemblyType As Protocol.eAssemblies
         Dim groupNodeList As XmlNodeList
         Dim xmlNode As XmlNode
         Dim xmlSourceNode As XmlNode
@@ -457,23 +457,23 @@ Public Class Oasis_ConfigurationReader
                 Return False
             End If
 
-            Dim permissionMApMessage As New SResp_PermissionMap
+            Dim permissionMapMessage As New SResp_PermissionMap
 
             xmlSourceNode = xmlNode.SelectSingleNode("telco")
-            permissionMApMessage.TelcoEnable = GetBooleanEntry(xmlSourceNode)
+            permissionMapMessage.TelcoEnable = GetBooleanEntry(xmlSourceNode)
             xmlSourceNode = xmlNode.SelectSingleNode("digitalInputs")
-            permissionMApMessage.DigitalInputEnable = GetBooleanEntry(xmlSourceNode)
+            permissionMapMessage.DigitalInputEnable = GetBooleanEntry(xmlSourceNode)
             xmlSourceNode = xmlNode.SelectSingleNode("vistaMax")
             ' Only the exact texts "basic" and "advanced" select a level; anything else gives
             ' Disabled.
             If xmlSourceNode.InnerText = "basic" Then
-                permissionMApMessage.VistaMax = Protocol.eVistaMaxPermissions.Basic
+                permissionMapMessage.VistaMax = Protocol.eVistaMaxPermissions.Basic
             ElseIf xmlSourceNode.InnerText = "advanced" Then
-                permissionMApMessage.VistaMax = Protocol.eVistaMaxPermissions.Advanced
+                permissionMapMessage.VistaMax = Protocol.eVistaMaxPermissions.Advanced
             Else
-                permissionMApMessage.VistaMax = Protocol.eVistaMaxPermissions.Disabled
+                permissionMapMessage.VistaMax = Protocol.eVistaMaxPermissions.Disabled
             End If
-            RaiseEvent ConfigurationData(Me, permissionMApMessage)
+            RaiseEvent ConfigurationData(Me, permissionMapMessage)
 
         End If
         ' An exception anywhere in the group and channel passes jumps to the Catch below.
@@ -523,18 +523,18 @@ Public Class Oasis_ConfigurationReader
                 ' Both "notPresent" and unrecognised text end up as NotInstalled.
                 Select Case xmlSourceNode.InnerText
                     Case "analogMicLine"
-                        ag = Protocol.eAssemblies.MicPre
+                        assemblyType = Protocol.eAssemblies.MicPre
                     Case "analogLine"
-                        ag = Protocol.eAssemblies.Analog
+                        assemblyType = Protocol.eAssemblies.Analog
                     Case "digitalAES"
-                        ag = Protocol.eAssemblies.Digital
+                        assemblyType = Protocol.eAssemblies.Digital
                     Case "digitalUSBAES"
-                        ag = Protocol.eAssemblies.USB
+                        assemblyType = Protocol.eAssemblies.USB
                     Case "notPresent"
-                        ag = Protocol.eAssemblies.NotInstalled
+                        assemblyType = Protocol.eAssemblies.NotInstalled
                         foundAnInput = False
                     Case Else
-                        ag = Protocol.eAssemblies.NotInstalled
+                        assemblyType = Protocol.eAssemblies.NotInstalled
                 End Select
 
                 ' Positions other than 1–3 are ignored. A later group with the same position
@@ -544,13 +544,13 @@ Public Class Oasis_ConfigurationReader
                         If Not foundAnInput Then
                             inventoryMessage.AudioAssy_1 = Protocol.eAssemblies.NotInstalled
                         Else
-                            inventoryMessage.AudioAssy_1 = ag
+                            inventoryMessage.AudioAssy_1 = assemblyType
                         End If
                     Case 2
                         If Not foundAnInput Then
                             inventoryMessage.AudioAssy_2 = Protocol.eAssemblies.NotInstalled
                         Else
-                            inventoryMessage.AudioAssy_2 = ag
+                            inventoryMessage.AudioAssy_2 = assemblyType
                         End If
                     Case 3
                         ' In a two-group frame, position 3 is always reported as not present,
@@ -561,7 +561,7 @@ Public Class Oasis_ConfigurationReader
                             If Not foundAnInput Then
                                 inventoryMessage.AudioAssy_3 = Protocol.eAssemblies.NotInstalled
                             Else
-                                inventoryMessage.AudioAssy_3 = ag
+                                inventoryMessage.AudioAssy_3 = assemblyType
                             End If
                         End If
                 End Select
@@ -600,19 +600,19 @@ Public Class Oasis_ConfigurationReader
                 End If
 
                 ' The first pass has already returned if any group lacked groupType, so this
-                ' node exists. Here ag only decides between mic and line trim.
+                ' node exists. Here assemblyType only decides between mic and line trim.
                 xmlSourceNode = xmlNode.SelectSingleNode("groupType")
                 Select Case xmlSourceNode.InnerText
                     Case "analogMicLine"
-                        ag = Protocol.eAssemblies.MicPre
+                        assemblyType = Protocol.eAssemblies.MicPre
                     Case "analogLine"
-                        ag = Protocol.eAssemblies.Analog
+                        assemblyType = Protocol.eAssemblies.Analog
                     Case "digitalAES"
-                        ag = Protocol.eAssemblies.Digital
+                        assemblyType = Protocol.eAssemblies.Digital
                     Case "digitalUSBAES"
-                        ag = Protocol.eAssemblies.USB
+                        assemblyType = Protocol.eAssemblies.USB
                     Case Else
-                        ag = Protocol.eAssemblies.NotInstalled
+                        assemblyType = Protocol.eAssemblies.NotInstalled
                 End Select
                 ' get the channel nodes from this input group
                 channelNodeList = xmlNode.SelectNodes("channel")
@@ -694,7 +694,7 @@ Public Class Oasis_ConfigurationReader
                             ' For a mic-line group, column 1 becomes a mic trim and its
                             ' consumer entry is never read. Column 2 below is always sent as a
                             ' line trim.
-                            If (ag = Protocol.eAssemblies.MicPre) Then
+                            If (assemblyType = Protocol.eAssemblies.MicPre) Then
                                 ' mic trim
                                 micLevelMessage = New CMD_AudioInputControl_MicLevelTrim
                                 micLevelMessage.ChannelID = CByte(Protocol.BuildChannelIdFromChannelAndGroup(channelIndex, groupPosition))
@@ -1094,22 +1094,22 @@ Public Class Oasis_ConfigurationReader
 
         '---------------------------------------------------------------------------
         ' Program Output Modality
-        Dim programOUtModalityMessage As CMD_ProgramOutputModality
+        Dim programOutModalityMessage As CMD_ProgramOutputModality
         Dim digitalSampleRate As CMD_DigitalOutputSampleRate
 
         groupNodeList = mDoc.GetElementsByTagName("programOut")
         xmlNode = groupNodeList.Item(0)
         If Not xmlNode Is Nothing Then
-            programOUtModalityMessage = New CMD_ProgramOutputModality
+            programOutModalityMessage = New CMD_ProgramOutputModality
             xmlSourceNode = xmlNode.SelectSingleNode("modality")
             ' If the modality node is absent, no modality message is raised, but the sample
             ' rates below are still read.
             If Not xmlSourceNode Is Nothing Then
-                programOUtModalityMessage.Program1 = GetProgramOutputModality(xmlSourceNode, "pgm1")
-                If programOUtModalityMessage.Program1 <> Protocol.eAudioMode.notSet Then
-                    programOUtModalityMessage.Program2 = GetProgramOutputModality(xmlSourceNode, "pgm2")
-                    If programOUtModalityMessage.Program2 <> Protocol.eAudioMode.notSet Then
-                        RaiseEvent ConfigurationData(Me, programOUtModalityMessage)
+                programOutModalityMessage.Program1 = GetProgramOutputModality(xmlSourceNode, "pgm1")
+                If programOutModalityMessage.Program1 <> Protocol.eAudioMode.notSet Then
+                    programOutModalityMessage.Program2 = GetProgramOutputModality(xmlSourceNode, "pgm2")
+                    If programOutModalityMessage.Program2 <> Protocol.eAudioMode.notSet Then
+                        RaiseEvent ConfigurationData(Me, programOutModalityMessage)
                     Else
                         ReportConfigurationFileError("Program Output Modality for pgm2 entry missing")
                         Return False
