@@ -75,7 +75,7 @@ namespace Jalvelin.Common
                 StatusResponse m = StatusResponse.GetResponseObjectFromOpcode(ref b);
 
                 if ((m != null) &&
-                    ((int)Protocol.eOpcodes.SRR_FPGAUpdateStatus == (int)m.Opcode))
+                    (Protocol.eOpcodes.SRR_FPGAUpdateStatus == m.Opcode))
                 {
                     SResp_FPGAUpdateStatus r = (SResp_FPGAUpdateStatus)m;
                     ushort usStatusBits = (ushort)(r.Selection | (r.AuxSelection << 8));
@@ -259,7 +259,7 @@ namespace Jalvelin.Common
                     buffer[0] = NUMONYX_PP;
                     buffer[1] = (byte)((pagenum >> 8) & 0xff);
                     buffer[2] = (byte)(pagenum & 0xff);
-                    buffer[3] = (byte)(0);
+                    buffer[3] = 0;
                     for (int i = 0; i < buf.GetLength(0); i++)
                     {
                         buffer[i + 4] = buf[i];

@@ -171,8 +171,6 @@ Public Class Record
     Private Function GetByte(ByRef bInput() As Byte, ByVal iOffset As Integer) As Byte
         Dim HiNibble As Byte
         Dim LoNibble As Byte
-        Dim bTempData As Byte
-        bTempData = 0
         ' Anything above '9' (57) is taken as a letter, so 'F' (70) gives 70 - 65 + 10 = 15, and
         ' "3F" decodes to 63.
         If bInput(iOffset + 1) > 57 Then
@@ -185,9 +183,8 @@ Public Class Record
         Else
             HiNibble = CType(bInput(iOffset) - 48, Byte)
         End If
-        HiNibble = CType(HiNibble << 4, Byte)
-        bTempData = CType(HiNibble + LoNibble, Byte)
-        Return bTempData
+        HiNibble = HiNibble << 4
+        Return CType(HiNibble + LoNibble, Byte)
 
     End Function
 
@@ -196,8 +193,8 @@ Public Class Record
         Dim iTmp As UInt32
         ' High byte first: "1234" gives 0x12 * 256 + 0x34 = 4660.
         iTmp = GetByte(bInput, iOffset)
-        iTmp = CType(iTmp << 8, UInt32)
-        iTmp = CType(iTmp + GetByte(bInput, (iOffset + 2)), UInt32)
+        iTmp = iTmp << 8
+        iTmp = iTmp + GetByte(bInput, (iOffset + 2))
         Return iTmp
     End Function
 End Class

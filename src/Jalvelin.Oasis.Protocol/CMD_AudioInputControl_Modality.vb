@@ -15,7 +15,7 @@ Public Class CMD_AudioInputControl_Modality : Inherits CommandsWithChannelNumber
 
     Public Overrides ReadOnly Property ByteCount() As Byte
         Get
-            Return CByte(4)
+            Return 4
         End Get
     End Property
 

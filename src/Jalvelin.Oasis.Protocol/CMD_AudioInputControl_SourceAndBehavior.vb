@@ -16,7 +16,7 @@ Public Class CMD_AudioInputControl_SourceAndBehavior : Inherits CommandsWithChan
 
     Public Overrides ReadOnly Property ByteCount() As Byte
         Get
-            Return CByte(5)
+            Return 5
         End Get
     End Property
 

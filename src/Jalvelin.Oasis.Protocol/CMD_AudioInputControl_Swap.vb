@@ -15,7 +15,7 @@ Public Class CMD_AudioInputControl_Swap : Inherits CommandsWithChannelNumber
 
     Public Overrides ReadOnly Property ByteCount() As Byte
         Get
-            Return CByte(3)
+            Return 3
         End Get
     End Property
 

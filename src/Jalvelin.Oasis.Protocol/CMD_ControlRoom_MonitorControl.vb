@@ -22,7 +22,7 @@ Public Class CMD_ControlRoom_MonitorControl : Inherits Commands
 
     Public Overrides ReadOnly Property ByteCount() As Byte
         Get
-            Return CByte(3)
+            Return 3
         End Get
     End Property
 

@@ -33,7 +33,7 @@ Public Class CMD_FPGAUpdate : Inherits Commands
 
     Public Overrides ReadOnly Property ByteCount() As Byte
         Get
-            Return CByte(5)
+            Return 5
         End Get
     End Property
 

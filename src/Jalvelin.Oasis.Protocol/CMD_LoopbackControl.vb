@@ -10,7 +10,7 @@ Public Class CMD_LoopbackControl : Inherits Commands
     Public Overrides ReadOnly Property ByteCount() As Byte
         Get
             ' A count of 2 gives a three-byte buffer: opcode, count and the loopback byte.
-            Return CByte(2)
+            Return 2
         End Get
     End Property
 
@@ -29,8 +29,7 @@ Public Class CMD_LoopbackControl : Inherits Commands
     End Property
 
     Public Overrides Function GetStatusRequest() As StatusRequests
-        Dim oReq As New SReq_LoopbackStatus
-        Return oReq
+        Return New SReq_LoopbackStatus
     End Function
 
 #End Region 'Object Command Overrides

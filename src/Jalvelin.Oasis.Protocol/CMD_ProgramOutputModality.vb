@@ -16,7 +16,7 @@ Public Class CMD_ProgramOutputModality : Inherits Commands
 
     Public Overrides ReadOnly Property ByteCount() As Byte
         Get
-            Return CByte(3)
+            Return 3
         End Get
     End Property
 

@@ -19,7 +19,7 @@ Public Class CMD_Studio_MonitorControl : Inherits Commands
 
     Public Overrides ReadOnly Property ByteCount() As Byte
         Get
-            Return CByte(4)
+            Return 4
         End Get
     End Property
 

@@ -15,7 +15,7 @@ Public Class CMD_TelcoControl : Inherits Commands
 
     Public Overrides ReadOnly Property ByteCount() As Byte
         Get
-            Return CByte(2)
+            Return 2
         End Get
     End Property
 

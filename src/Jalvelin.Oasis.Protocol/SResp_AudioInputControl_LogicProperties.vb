@@ -39,7 +39,7 @@ Public Class SResp_AudioInputControl_LogicProperties
         If ValidateMessage(oData) Then
             MyBase.ParseRawData(oData)
             ' Every bit of byte 4 is kept, including bits that have no named flag.
-            mLogicProperties = CType(CType(oData(4), Byte), eLogicProperties)
+            mLogicProperties = CType(oData(4), eLogicProperties)
         End If
     End Sub
 #End Region  'Class Methods

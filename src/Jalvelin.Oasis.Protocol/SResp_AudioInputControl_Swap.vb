@@ -41,7 +41,7 @@ Public Class SResp_AudioInputControl_Swap
         If ValidateMessage(oData) Then
             MyBase.ParseRawData(oData)
             ' Any nonzero byte reads as swapped.
-            mSwap = CType(If(oData(3) = 0, False, True), Boolean)
+            mSwap = If(oData(3) = 0, False, True)
         End If
     End Sub
 #End Region  'Class Methods

@@ -35,9 +35,8 @@ Public Class SResp_SystemInventoryStatus
     ''' code reads as "notPresent", the same as NotInstalled.
     ''' </summary>
     Private Sub AudioAssemblyToXML(ByVal oAudioAssembly As eAssemblies, ByVal strPosition As String, ByRef theDocument As XmlDocument, ByVal oNewParent As XmlNode)
-        Dim rtNode As XmlNode
         Dim typeString As String
-        rtNode = WriteElement("position", strPosition, theDocument, oNewParent)
+        WriteElement("position", strPosition, theDocument, oNewParent)
         Select Case oAudioAssembly
             Case eAssemblies.MicPre
                 typeString = "analogMicLine"
@@ -52,24 +51,24 @@ Public Class SResp_SystemInventoryStatus
             Case Else
                 typeString = "notPresent"
         End Select
-        rtNode = WriteElement("groupType", typeString, theDocument, oNewParent)
+        WriteElement("groupType", typeString, theDocument, oNewParent)
     End Sub
 
     Public Overrides Function ToXML(ByVal parentNode As System.Xml.XmlNode, ByRef theDocument As System.Xml.XmlDocument) As System.Xml.XmlNode
-        Dim newParent, newNode As XmlNode
+        Dim newParent As XmlNode
         newParent = Me.GetNode(theDocument, parentNode, "information")
         ' Any frame size other than ThreeGroups is reported as "2".
-        newNode = WriteElement("inGroupQty", If(mFrameSize = eFrameSize.ThreeGroups, "3", "2"), theDocument, newParent)
+        WriteElement("inGroupQty", If(mFrameSize = eFrameSize.ThreeGroups, "3", "2"), theDocument, newParent)
 
         ' Unlike information, these elements are not looked up first and go directly under
         ' parentNode, so each call adds a new set.
         newParent = WriteElement("controlPanel", "", theDocument, parentNode)
         ' "present" is false only for NotInstalled. Any other code, including an unknown one,
         ' counts as present.
-        newNode = WriteElement("present", If(mControlPanel = eAssemblies.NotInstalled, "false", "true"), theDocument, newParent)
+        WriteElement("present", If(mControlPanel = eAssemblies.NotInstalled, "false", "true"), theDocument, newParent)
 
         newParent = WriteElement("meterTimer", "", theDocument, parentNode)
-        newNode = WriteElement("present", If(mMeter = eAssemblies.NotInstalled, "false", "true"), theDocument, newParent)
+        WriteElement("present", If(mMeter = eAssemblies.NotInstalled, "false", "true"), theDocument, newParent)
 
         ' The three input groups are written in order 1, 2, 3. Their position values are literal
         ' strings.
@@ -84,16 +83,16 @@ Public Class SResp_SystemInventoryStatus
 
         ' Logic groups write present before position, the reverse of the input group order.
         newParent = WriteElement("logicGroup", "", theDocument, parentNode)
-        newNode = WriteElement("present", If(mLogic1 = eAssemblies.NotInstalled, "false", "true"), theDocument, newParent)
-        newNode = WriteElement("position", "1", theDocument, newParent)
+        WriteElement("present", If(mLogic1 = eAssemblies.NotInstalled, "false", "true"), theDocument, newParent)
+        WriteElement("position", "1", theDocument, newParent)
 
         newParent = WriteElement("logicGroup", "", theDocument, parentNode)
-        newNode = WriteElement("present", If(mLogic2 = eAssemblies.NotInstalled, "false", "true"), theDocument, newParent)
-        newNode = WriteElement("position", "2", theDocument, newParent)
+        WriteElement("present", If(mLogic2 = eAssemblies.NotInstalled, "false", "true"), theDocument, newParent)
+        WriteElement("position", "2", theDocument, newParent)
 
         newParent = WriteElement("logicGroup", "", theDocument, parentNode)
-        newNode = WriteElement("present", If(mLogic3 = eAssemblies.NotInstalled, "false", "true"), theDocument, newParent)
-        newNode = WriteElement("position", "3", theDocument, newParent)
+        WriteElement("present", If(mLogic3 = eAssemblies.NotInstalled, "false", "true"), theDocument, newParent)
+        WriteElement("position", "3", theDocument, newParent)
 
         ' The caller gets no element back from this reply.
         Return Nothing

@@ -69,7 +69,7 @@ Public MustInherit Class StatusRequests : Inherits CommandsAndRequests
 
     Public Overrides ReadOnly Property ByteCount() As Byte
         Get
-            Return CByte(1)
+            Return 1
         End Get
     End Property
 

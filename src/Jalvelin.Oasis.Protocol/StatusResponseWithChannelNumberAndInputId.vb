@@ -35,7 +35,7 @@ Public MustInherit Class StatusResponseWithChannelNumberAndInputId
     Public Overloads Overrides Sub ParseRawData(ByRef oData() As Byte)
         MyBase.ParseRawData(oData)
         ' Zero means Input_1 and any nonzero byte means Input_2.
-        mInputId = CType(If(oData(3) = 0, eInputIDs.Input_1, eInputIDs.Input_2), eInputIDs)
+        mInputId = If(oData(3) = 0, eInputIDs.Input_1, eInputIDs.Input_2)
     End Sub
 #End Region  'Class Methods
 

@@ -376,10 +376,10 @@ Public Class FirmwarePackage
 						If FirmwareStream.Length > 0 Then
 							If ChipType = eChipType.FLASH_16MB Then
 								mUpdater.SegmentSize = 0
-								offset = CInt(eMainFilesStartOffsets.Main)
+								offset = eMainFilesStartOffsets.Main
 							Else
 								mUpdater.SegmentSize = eNumonyxSegmentSizes.Main
-								offset = CInt(eMainFilesStartOffsetsNumonyx.Main)
+								offset = eMainFilesStartOffsetsNumonyx.Main
 							End If
 							mUpdater.StartUpdate(eBoardSelect_1.MainSPI, 0, ChipType, FirmwareStream, offset)
 						Else
@@ -396,10 +396,10 @@ Public Class FirmwarePackage
 					mCurrentFile = mChannel
 					Dim FirmwareStream As System.IO.Stream = Open(mChannel)
 					If ChipType = eChipType.FLASH_32MB_Numonyx Then
-						offset = CInt(eMainFilesStartOffsetsNumonyx.Main_Channel)
+						offset = eMainFilesStartOffsetsNumonyx.Main_Channel
 						mUpdater.SegmentSize = eNumonyxSegmentSizes.Main_Channel
 					Else
-						offset = CInt(eMainFilesStartOffsets.Main_Channel)
+						offset = eMainFilesStartOffsets.Main_Channel
 						mUpdater.SegmentSize = 0
 					End If
 					If Not FirmwareStream Is Nothing Then
@@ -417,10 +417,10 @@ Public Class FirmwarePackage
 					mCurrentFile = mControlRoom
 					Dim FirmwareStream As System.IO.Stream = Open(mControlRoom)
 					If ChipType = eChipType.FLASH_32MB_Numonyx Then
-						offset = CInt(eMainFilesStartOffsetsNumonyx.Main_ControlRoom)
+						offset = eMainFilesStartOffsetsNumonyx.Main_ControlRoom
 						mUpdater.SegmentSize = eNumonyxSegmentSizes.Main_ControlRoom
 					Else
-						offset = CInt(eMainFilesStartOffsets.Main_ControlRoom)
+						offset = eMainFilesStartOffsets.Main_ControlRoom
 						mUpdater.SegmentSize = 0
 					End If
 					If Not FirmwareStream Is Nothing Then
@@ -438,10 +438,10 @@ Public Class FirmwarePackage
 					mCurrentFile = mStudio
 					Dim FirmwareStream As System.IO.Stream = Open(mStudio)
 					If ChipType = eChipType.FLASH_32MB_Numonyx Then
-						offset = CInt(eMainFilesStartOffsetsNumonyx.Main_Studio)
+						offset = eMainFilesStartOffsetsNumonyx.Main_Studio
 						mUpdater.SegmentSize = eNumonyxSegmentSizes.Main_Studio
 					Else
-						offset = CInt(eMainFilesStartOffsets.Main_Studio)
+						offset = eMainFilesStartOffsets.Main_Studio
 						mUpdater.SegmentSize = 0
 					End If
 					If Not FirmwareStream Is Nothing Then
@@ -458,14 +458,14 @@ Public Class FirmwarePackage
 					State = eFileSequence.Logic
 					' Seeds the logic card loop, which walks Logic_1, Logic_2 and Logic_3 through
 					' mAssemblyNumber while State stays Logic.
-					mAssemblyNumber = CInt(eBoardSelect_2.Logic_1)
+					mAssemblyNumber = eBoardSelect_2.Logic_1
 					mCurrentFile = mMixMinus
 					Dim FirmwareStream As System.IO.Stream = Open(mMixMinus)
 					If ChipType = eChipType.FLASH_32MB_Numonyx Then
-						offset = CInt(eMainFilesStartOffsetsNumonyx.Main_MixMinus)
+						offset = eMainFilesStartOffsetsNumonyx.Main_MixMinus
 						mUpdater.SegmentSize = eNumonyxSegmentSizes.Main_MixMinus
 					Else
-						offset = CInt(eMainFilesStartOffsets.Main_MixMinus)
+						offset = eMainFilesStartOffsets.Main_MixMinus
 						mUpdater.SegmentSize = 0
 					End If
 					If Not FirmwareStream Is Nothing Then
@@ -526,19 +526,19 @@ Public Class FirmwarePackage
 							' 100.
 							mUpdater.SegmentSize = 100
 							mUpdater.StartUpdate(0, BoardSelect, eChipType.FLASH_2MB, FirmwareStream, 0)
-							mAssemblyNumber = CInt(NextBoardSelectValue)
+							mAssemblyNumber = NextBoardSelectValue
 						Else
-							mAssemblyNumber = CInt(NextBoardSelectValue)
+							mAssemblyNumber = NextBoardSelectValue
 							Program()
 						End If
 					Else
-						mAssemblyNumber = CInt(NextBoardSelectValue)
+						mAssemblyNumber = NextBoardSelectValue
 						Program()
 					End If
 
 				Case eFileSequence.Audio
 					Select Case mAssemblyNumber
-						Case CInt(eBoardSelect_2.Audio_1)  ' mAssemblyNumber = 1
+						Case eBoardSelect_2.Audio_1  ' mAssemblyNumber = 1
 							BoardSelect = eBoardSelect_2.Audio_1
 							' Audio slots are flashed only when they report exactly
 							' USB. Any other assembly, including NotInstalled, is
@@ -569,13 +569,13 @@ Public Class FirmwarePackage
 						If FirmwareStream.Length > 0 Then
 							mUpdater.SegmentSize = 100
 							mUpdater.StartUpdate(0, BoardSelect, eChipType.FLASH_2MB_A, FirmwareStream, 0)
-							mAssemblyNumber = CInt(NextBoardSelectValue)
+							mAssemblyNumber = NextBoardSelectValue
 						Else
-							mAssemblyNumber = CInt(NextBoardSelectValue)
+							mAssemblyNumber = NextBoardSelectValue
 							Program()
 						End If
 					Else
-						mAssemblyNumber = CInt(NextBoardSelectValue)
+						mAssemblyNumber = NextBoardSelectValue
 						Program()
 					End If
 
