@@ -373,7 +373,7 @@ namespace Jalvelin.Common
                 {
                     if (CFPGAUpdate.MyFPGAUpdateEvent != null)
                     {
-                        CFPGAUpdate.MyFPGAUpdateEvent(null,new FPGAUpdateEventArgs(eFPGAUpdateEventID.Error, 1, e.Message));
+                        CFPGAUpdate.MyFPGAUpdateEvent(null,new FPGAUpdateEventArgs(eFPGAUpdateEventID.Error, (int)eFPGAErrors.FILE_ERR, e.Message));
 
                     }
                     inputStream.Close();
@@ -527,7 +527,7 @@ namespace Jalvelin.Common
                                     {
                                         if (CFPGAUpdate.MyFPGAUpdateEvent != null)
                                         {
-                                            CFPGAUpdate.MyFPGAUpdateEvent(null, new FPGAUpdateEventArgs(eFPGAUpdateEventID.Error, 5, string.Format("Error Comparing page{0} - Programming will continue", pagecount)));
+                                            CFPGAUpdate.MyFPGAUpdateEvent(null, new FPGAUpdateEventArgs(eFPGAUpdateEventID.Error, (int)eFPGAErrors.FPGA_COMPARE_ERR, string.Format("Error Comparing page{0} - Programming will continue", pagecount)));
 
                                         }
                                     }
@@ -577,21 +577,21 @@ namespace Jalvelin.Common
                         {
                             if ((State == EFPGAUpdateStates.eFPGACompareWaiting) && (CFPGAUpdate.MyFPGAUpdateEvent != null))
                             {
-                                CFPGAUpdate.MyFPGAUpdateEvent(null, new FPGAUpdateEventArgs(eFPGAUpdateEventID.Error, 4, string.Format("Error Comparing - Timeout on page{0}", pagecount)));
+                                CFPGAUpdate.MyFPGAUpdateEvent(null, new FPGAUpdateEventArgs(eFPGAUpdateEventID.Error, (int)eFPGAErrors.FPGA_TIMEOUT_ERR, string.Format("Error Comparing - Timeout on page{0}", pagecount)));
                             }
                             if ((State == EFPGAUpdateStates.eFPGAEraseWaiting) && (CFPGAUpdate.MyFPGAUpdateEvent != null))
                             {
-                                CFPGAUpdate.MyFPGAUpdateEvent(null, new FPGAUpdateEventArgs(eFPGAUpdateEventID.Error, 4, string.Format("Error Erasing - Timeout on block{0}", blockcount)));
+                                CFPGAUpdate.MyFPGAUpdateEvent(null, new FPGAUpdateEventArgs(eFPGAUpdateEventID.Error, (int)eFPGAErrors.FPGA_TIMEOUT_ERR, string.Format("Error Erasing - Timeout on block{0}", blockcount)));
                             }
                             if ((State == EFPGAUpdateStates.eFPGAPgmWaiting) && (CFPGAUpdate.MyFPGAUpdateEvent != null))
                             {
-                                CFPGAUpdate.MyFPGAUpdateEvent(null, new FPGAUpdateEventArgs(eFPGAUpdateEventID.Error, 4, string.Format("Error Programming - Timeout on page{0}", pagecount)));
+                                CFPGAUpdate.MyFPGAUpdateEvent(null, new FPGAUpdateEventArgs(eFPGAUpdateEventID.Error, (int)eFPGAErrors.FPGA_TIMEOUT_ERR, string.Format("Error Programming - Timeout on page{0}", pagecount)));
                             }
                             if ((State == EFPGAUpdateStates.eFPGADone))
                             {
                                 if (CFPGAUpdate.MyFPGAUpdateEvent != null)
                                 {
-                                    CFPGAUpdate.MyFPGAUpdateEvent(null, new FPGAUpdateEventArgs(eFPGAUpdateEventID.Error, 4, "Programming Complete - Timeout waiting for final ready for next byte bit"));
+                                    CFPGAUpdate.MyFPGAUpdateEvent(null, new FPGAUpdateEventArgs(eFPGAUpdateEventID.Error, (int)eFPGAErrors.FPGA_TIMEOUT_ERR, "Programming Complete - Timeout waiting for final ready for next byte bit"));
                                 }
                                 _killMe = 1;
                             }
@@ -701,7 +701,7 @@ namespace Jalvelin.Common
                 {
                     if (CFPGAUpdate.MyFPGAUpdateEvent != null)
                     {
-                        CFPGAUpdate.MyFPGAUpdateEvent(null,new FPGAUpdateEventArgs(eFPGAUpdateEventID.Error, 7, "Status from wrong board ID."));
+                        CFPGAUpdate.MyFPGAUpdateEvent(null,new FPGAUpdateEventArgs(eFPGAUpdateEventID.Error, (int)eFPGAErrors.ADDRESS_ERR, "Status from wrong board ID."));
                     }
                 }
 

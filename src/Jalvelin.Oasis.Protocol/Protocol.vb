@@ -8,7 +8,7 @@ Partial Public MustInherit Class Protocol
 
     Public Shared Function IsCommandOpcode(ByVal Opcode As Byte) As Boolean
         ' Commands sit below 0x80. Status request opcodes start at 0x80, with the high bit set.
-        Return Opcode < 128
+        Return Opcode < eOpcodes.SRR_StatusRequestStart
     End Function
 
     Public Shared Function ConvertMicGain(ByVal Gain As Byte) As String

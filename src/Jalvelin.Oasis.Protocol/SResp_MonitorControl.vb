@@ -61,13 +61,13 @@ Public MustInherit Class SResp_MonitorControl
         ' Parsing gives only 0-3, but the setter accepts any value. The mask maps 4-7 to the Else
         ' branch; larger values are reduced modulo 8 first.
         Select Case CInt(mMode) And 7
-            Case 2
+            Case eMonitorMode.Left
                 strTemp = "l"
-            Case 1
+            Case eMonitorMode.LeftRightSum
                 strTemp = "lr"
-            Case 3
+            Case eMonitorMode.Right
                 strTemp = "r"
-            Case 0
+            Case eMonitorMode.Stereo
                 strTemp = "stereo"
             Case Else
                 strTemp = "stereo"

@@ -189,12 +189,12 @@ Public Class Oasis_ConfigurationReader
         If mFileWatcher IsNot Nothing Then mFileWatcher.EnableRaisingEvents = False
     End Sub
     ''' <summary>
-    ''' Returns -1 when monitorMode is absent, and the callers test for that value. Unknown text
+    ''' Returns NoEntry when monitorMode is absent, and the callers test for that value. Unknown text
     ''' gives Stereo.
     ''' </summary>
     Private Function GetMonitorMode(ByVal xmlNode As XmlNode) As Jalvelin.Oasis.Protocol.eMonitorMode
 
-        Dim mode As Jalvelin.Oasis.Protocol.eMonitorMode = 0
+        Dim mode As Jalvelin.Oasis.Protocol.eMonitorMode = Jalvelin.Oasis.Protocol.eMonitorMode.Stereo
         Dim monitorModeNode As XmlNode
 
         monitorModeNode = xmlNode.SelectSingleNode("monitorMode")
@@ -212,13 +212,13 @@ Public Class Oasis_ConfigurationReader
                     mode = Jalvelin.Oasis.Protocol.eMonitorMode.Stereo
             End Select
         Else
-            mode = -1
+            mode = Jalvelin.Oasis.Protocol.eMonitorMode.NoEntry
         End If
         Return mode
 
     End Function
     ''' <summary>
-    ''' Returns -1 when the node is absent, and the callers test for that value. "monitor" and
+    ''' Returns NoEntry when the node is absent, and the callers test for that value. "monitor" and
     ''' unknown text both give Monitor.
     ''' </summary>
     Private Function GetOutputAssignment(ByVal xmlNode As XmlNode, ByRef nodeName As String)
@@ -238,7 +238,7 @@ Public Class Oasis_ConfigurationReader
                     mode = Protocol.eMonitorOutputs.Monitor
             End Select
         Else
-            mode = -1
+            mode = Protocol.eMonitorOutputs.NoEntry
         End If
         Return mode
     End Function
@@ -287,7 +287,7 @@ Public Class Oasis_ConfigurationReader
         Return behavior
     End Function
     ''' <summary>
-    ''' Accepted texts run from 1A to 12B; anything else gives 0.
+    ''' Accepted texts run from 1A to 12B; anything else gives notAssigned.
     ''' </summary>
     Private Function GetTelcoSource(ByVal xmlNode As XmlNode, ByRef nodeName As String)
         Dim telcoSource As XmlNode
@@ -344,12 +344,12 @@ Public Class Oasis_ConfigurationReader
             Case "12B"
                 selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.Input12B
             Case Else
-                selectedSource = 0
+                selectedSource = Jalvelin.Oasis.Protocol.eInputAssignments.notAssigned
         End Select
         Return selectedSource
     End Function
     ''' <summary>
-    ''' Reports the missing entry itself and returns -1, which the caller tests. Only the exact
+    ''' Reports the missing entry itself and returns NotSet, which the caller tests. Only the exact
     ''' text "48.0" gives 48 kHz; "48" or any other text gives 44.
     ''' </summary>
     Private Function GetDigitalOutputSampleRate(ByVal xmlNode As XmlNode, ByRef channel As String) As Protocol.eSampleRates
@@ -359,7 +359,7 @@ Public Class Oasis_ConfigurationReader
         selectedNode = xmlNode.SelectSingleNode(channel)
         If selectedNode Is Nothing Then
             ReportConfigurationFileError("Sample rate entry missing for " & channel)
-            rate = -1
+            rate = Protocol.eSampleRates.NotSet
         Else
             Select Case selectedNode.InnerText
                 Case "48.0"
@@ -919,17 +919,17 @@ Public Class Oasis_ConfigurationReader
         xmlNode = groupNodeList.Item(0)
         If Not xmlNode Is Nothing Then
             cr_MonitorControlMessage.Mode = GetMonitorMode(xmlNode)
-            If cr_MonitorControlMessage.Mode = -1 Then
+            If cr_MonitorControlMessage.Mode = Protocol.eMonitorMode.NoEntry Then
                 ReportConfigurationFileError("Control Room monitorMode entry is missing")
                 Return False
             End If
             cr_MonitorControlMessage.OutputControl_A = GetOutputAssignment(xmlNode, "outputA")
-            If cr_MonitorControlMessage.OutputControl_A = -1 Then
+            If cr_MonitorControlMessage.OutputControl_A = Protocol.eMonitorOutputs.NoEntry Then
                 ReportConfigurationFileError("Control Room outputA entry is missing")
                 Return False
             End If
             cr_MonitorControlMessage.OutputControl_B = GetOutputAssignment(xmlNode, "outputB")
-            If cr_MonitorControlMessage.OutputControl_B = -1 Then
+            If cr_MonitorControlMessage.OutputControl_B = Protocol.eMonitorOutputs.NoEntry Then
                 ReportConfigurationFileError("Control Room outputB entry is missing")
                 Return False
             End If
@@ -976,17 +976,17 @@ Public Class Oasis_ConfigurationReader
         xmlNode = groupNodeList.Item(0)
         If Not xmlNode Is Nothing Then
             st_MonitorControlMessage.Mode = GetMonitorMode(xmlNode)
-            If st_MonitorControlMessage.Mode = -1 Then
+            If st_MonitorControlMessage.Mode = Protocol.eMonitorMode.NoEntry Then
                 ReportConfigurationFileError("Studio Monitor monitorMode entry is missing")
                 Return False
             End If
             st_MonitorControlMessage.OutputControl_A = GetOutputAssignment(xmlNode, "outputA")
-            If st_MonitorControlMessage.OutputControl_A = -1 Then
+            If st_MonitorControlMessage.OutputControl_A = Protocol.eMonitorOutputs.NoEntry Then
                 ReportConfigurationFileError("Studio Monitor outputA entry is missing")
                 Return False
             End If
             st_MonitorControlMessage.OutputControl_B = GetOutputAssignment(xmlNode, "outputB")
-            If st_MonitorControlMessage.OutputControl_B = -1 Then
+            If st_MonitorControlMessage.OutputControl_B = Protocol.eMonitorOutputs.NoEntry Then
                 ReportConfigurationFileError("Studio Monitor outputB entry is missing")
                 Return False
             End If
@@ -1127,11 +1127,11 @@ Public Class Oasis_ConfigurationReader
             xmlNode = xmlNode.SelectSingleNode("sampleRate")
             If Not xmlNode Is Nothing Then
                 digitalSampleRate.Program1 = GetDigitalOutputSampleRate(xmlNode, "pgm1")
-                If digitalSampleRate.Program1 = -1 Then
+                If digitalSampleRate.Program1 = Protocol.eSampleRates.NotSet Then
                     Return False
                 End If
                 digitalSampleRate.Program2 = GetDigitalOutputSampleRate(xmlNode, "pgm2")
-                If digitalSampleRate.Program2 = -1 Then
+                If digitalSampleRate.Program2 = Protocol.eSampleRates.NotSet Then
                     Return False
                 End If
                 RaiseEvent ConfigurationData(Me, digitalSampleRate)

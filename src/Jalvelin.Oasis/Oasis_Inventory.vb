@@ -29,25 +29,25 @@ Public Class Oasis_Inventory
     ''' revisions keep their last values.
     ''' </summary>
     Public Sub SetDefault()
-        mMainAssemblyFlash = 0
-        mFrameSize = 0
-        mControlPanel = 0
-        mMeterAssy = 0
+        mMainAssemblyFlash = Protocol.eMainAssemblyFlash.Atmel
+        mFrameSize = Protocol.eFrameSize.TwoGroups
+        mControlPanel = Protocol.eAssemblies.NotInstalled
+        mMeterAssy = Protocol.eAssemblies.NotInstalled
         Dim X As Int16
         ' Set unknowns
         For X = 0 To Me.mAudioAssemblies.GetUpperBound(0)
-            mAudioAssemblies(X) = 0
+            mAudioAssemblies(X) = Protocol.eAssemblies.NotInstalled
         Next
 
         For X = 0 To Me.mLogicAssemblies.GetUpperBound(0)
-            mLogicAssemblies(X) = 0
+            mLogicAssemblies(X) = Protocol.eAssemblies.NotInstalled
         Next
         For X = 0 To Me.mAudioFirmware.GetUpperBound(0)
-            mAudioFirmware(X) = CChar("x")
+            mAudioFirmware(X) = "x"c
         Next
 
         For X = 0 To Me.mLogicFirmware.GetUpperBound(0)
-            mLogicFirmware(X) = CChar("x")
+            mLogicFirmware(X) = "x"c
         Next
     End Sub
 
@@ -84,12 +84,12 @@ Public Class Oasis_Inventory
         mAudioAssemblies(0) = oResponse.AudioAssy_1
         mAudioAssemblies(1) = oResponse.AudioAssy_2
 
-        ' With frame size 0, the third audio and logic slots are forced to 0 and the response
-        ' values for them are ignored.
-        If FrameSize = 0 Then
+        ' With two groups, the third audio and logic slots are forced to NotInstalled and the
+        ' response values for them are ignored.
+        If FrameSize = Protocol.eFrameSize.TwoGroups Then
             ' no assemblies
-            mAudioAssemblies(2) = 0
-            mLogicAssemblies(2) = 0
+            mAudioAssemblies(2) = Protocol.eAssemblies.NotInstalled
+            mLogicAssemblies(2) = Protocol.eAssemblies.NotInstalled
         Else
             mAudioAssemblies(2) = oResponse.AudioAssy_3
             mLogicAssemblies(2) = oResponse.LogicAssy_3
