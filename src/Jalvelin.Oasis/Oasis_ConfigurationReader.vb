@@ -957,14 +957,14 @@ Public Class Oasis_ConfigurationReader
                 Return False
             Else
                 ' True only for the exact text "true"; "True" or "1" give False.
-                cr_MonitorControlMessage.TalkbackInterrupt = xmlSourceNode.InnerText = "true"
+                cr_MonitorControlMessage.TalkbackInterrupt = (xmlSourceNode.InnerText = "true")
             End If
             xmlSourceNode = xmlNode.SelectSingleNode("CueInMeter2")
             If xmlSourceNode Is Nothing Then
                 ReportConfigurationFileError("Control Room CueInMeter2 entry is missing")
                 Return False
             Else
-                cr_MonitorControlMessage.CueInMeter2 = xmlSourceNode.InnerText = "true"
+                cr_MonitorControlMessage.CueInMeter2 = (xmlSourceNode.InnerText = "true")
                 ' The control room message is raised only after every entry has been read, so
                 ' it is never sent partly filled.
                 RaiseEvent ConfigurationData(Me, cr_MonitorControlMessage)
@@ -995,7 +995,7 @@ Public Class Oasis_ConfigurationReader
                 ReportConfigurationFileError("Studio Monitor remFader entry is missing")
                 Return False
             Else
-                st_MonitorControlMessage.EnableRemoteFader = xmlSourceNode.InnerText = "true"
+                st_MonitorControlMessage.EnableRemoteFader = (xmlSourceNode.InnerText = "true")
                 RaiseEvent ConfigurationData(Me, st_MonitorControlMessage)
             End If
         End If
